@@ -25,6 +25,10 @@ Public Class C_LineAPINotifyPlus
     Public CIEn As New CultureInfo("en-US")
     Public CITH As New CultureInfo("th-TH")
     ''' <summary>
+    ''' The LINE Notify address: the LineNotifyURL setting, else the service's own address.
+    ''' </summary>
+    Public Shared NotifyURL As String = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Tiger\ZKPlus")?.GetValue("LineNotifyURL", "https://notify-api.line.me/api/notify")
+    ''' <summary>
     ''' Keyed by database name, "_", and the formatted card number. Filled once by LoadMemLine,
     ''' then added to one person at a time by MapPerson_LineUID.
     ''' </summary>
@@ -433,7 +437,7 @@ Public Class C_LineAPINotifyPlus
             'Here is how to send a message
             System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
 
-            Dim StrURL = "https://notify-api.line.me/api/notify"
+            Dim StrURL = NotifyURL
             Dim httpClient As WebClient = New WebClient
             httpClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             httpClient.Headers.Add("Authorization", "Bearer " & LineUID)
@@ -614,7 +618,7 @@ Public Class C_LineAPINotifyPlus
                     Dim httpClient As HttpClient = New HttpClient
 
                     Dim strMessage As String = ""
-                    Dim PostURL As String = "https://notify-api.line.me/api/notify"
+                    Dim PostURL As String = NotifyURL
 
                     httpClient.Timeout = New TimeSpan(0, 0, 60)
                     httpClient.BaseAddress = New Uri(PostURL)
@@ -672,7 +676,7 @@ Public Class C_LineAPINotifyPlus
                             Dim httpClient As HttpClient = New HttpClient
 
                             Dim strMessage As String = ""
-                            Dim PostURL As String = "https://notify-api.line.me/api/notify"
+                            Dim PostURL As String = NotifyURL
 
                             httpClient.Timeout = New TimeSpan(0, 0, 60)
                             httpClient.BaseAddress = New Uri(PostURL)
@@ -698,7 +702,7 @@ Public Class C_LineAPINotifyPlus
                             Dim httpClient As HttpClient = New HttpClient
 
                             Dim strMessage As String = ""
-                            Dim PostURL As String = "https://notify-api.line.me/api/notify"
+                            Dim PostURL As String = NotifyURL
 
                             httpClient.Timeout = New TimeSpan(0, 0, 60)
                             httpClient.BaseAddress = New Uri(PostURL)
