@@ -269,9 +269,9 @@ GoOut:
 
     End Sub
     ''' <summary>
-    ''' Expects four tab-separated fields: TYPE=, NO=, PIN=, TMP=. Keys are matched
-    ''' case-sensitively. A line containing "PIN=" past its first character but with fewer than
-    ''' three tabs throws and aborts the buffer.
+    ''' Expects four tab-separated fields: TYPE=, NO=, PIN=, TMP=, the last taking the rest of the
+    ''' line. Keys are matched case-sensitively. A line containing "PIN=" past its first character
+    ''' but with fewer than three tabs throws and aborts the buffer.
     ''' </summary>
     Public Sub saveBioDataType1(ByVal Biolog As String)
         Try
@@ -285,7 +285,7 @@ GoOut:
                 bionum2 = stillbio2.Substring(0, stillbio2.IndexOf(vbTab, 0))
 
                 stillbio3 = stillbio2.Substring(stillbio2.IndexOf(vbTab, 0) + 1)
-                bionum3 = stillbio3.Substring(0, stillbio3.IndexOf(vbTab, 0))
+                bionum3 = stillbio3
 
             End If
         Catch ex As Exception
