@@ -162,6 +162,29 @@ Public Class AttTests
     End Sub
 
     <Fact>
+    Public Sub OperLog_ResentBatchUpdatesPersonWithoutDuplicatesAndRefusesPhotoOutsideFolder()
+        Dim SN As String = NewSN()
+        Dim MachID As String = NewMachine(SN)
+        Pin += 1
+        Dim User As Func(Of String, String) = Function(Pri) "OPLOG 6" & vbTab & "0" & vbTab & "2026-12-05 10:00:00" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf &
+            "USER PIN=" & Pin & vbTab & "Name=Anan" & vbTab & "Pri=" & Pri & vbTab & "Passwd=" & vbTab & "Card=[0000000001]" & vbTab & "Grp=1" & vbTab & "TZ=0000000100000000" & vbTab & "Verify=0" & vbLf
+        For Each Body As String In {User("0"), User("14") & "BIOPHOTO PIN=" & Pin & vbTab & "FileName=../../../escape" & Pin & ".jpg" & vbTab & "Type=9" & vbTab & "Size=4" & vbTab & "Content=AAAA" & vbLf}
+            Dim ck As New C_oplog(Main, MemDB())
+            ck.SN = SN
+            ck.MachID = MachID
+            Assert.True(ck.oplog(Buffer(SN, "OPERLOG", Body)))
+        Next
+        Assert.Equal(1, Sql("select count(*) from ZFP_OpLogManchine where MachID=@p0", MachID).Rows(0)(0))
+        Dim pr As DataTable = Sql("select FnameE,LnameE,privilege_ from ZFP_Person where PersonID=@p0", Pin)
+        Assert.Equal(1, pr.Rows.Count)
+        Assert.Equal("Anan", pr.Rows(0)("FnameE"))
+        Assert.Equal("14", pr.Rows(0)("privilege_"))
+        Assert.Equal(1, Sql("select count(*) from ZFP_Person_Machine where PersonCardID=@p0", Pin).Rows(0)(0))
+        Assert.False(File.Exists(Path.Combine(Path.GetDirectoryName(MemDB().pathPhoto), "escape" & Pin & ".jpg")))
+        Assert.True(LogHas(SN & "-->Photo:File Name:"))
+    End Sub
+
+    <Fact>
     Public Sub AttPhoto_WritesPhotoFileAndShowPhotoRow()
         Dim SN As String = NewSN()
         NewMachine(SN)
