@@ -453,7 +453,7 @@ Public Class Client_Tcp
                     Try
                         If InStr(sBuffer, "FPVersion=") > 0 Then
                             Dim FPVersion As String = ""
-                            getSNNew(sBuffer.Substring(sBuffer.IndexOf("FPVersion=") + 10), FPVersion)
+                            getReturn(sBuffer.Substring(sBuffer.IndexOf("FPVersion=") + 10), FPVersion)
                             FPVersion = FPVersion.Substring(0, 2)
                             ck_manchine.FPVersion = FPVersion
                         End If
