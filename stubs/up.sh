@@ -16,7 +16,9 @@ if ! up 1433; then
   [ -f sqldata/MicrosoftDataBase.db ] || $SQL run --data sqldata -d MicrosoftDataBase -i db/MicrosoftDataBase.sql
   nohup $SQL serve --port 1433 --data sqldata > sqlserver.log 2>&1 &
 fi
-up 5088 || nohup dotnet stubs/linenotify/bin/Debug/net10.0/linenotify.dll --port 5088 --log linenotify.log > /dev/null 2>&1 &
+if ! up 5088; then
+  nohup dotnet stubs/linenotify/bin/Debug/net10.0/linenotify.dll --port 5088 --log linenotify.log > /dev/null 2>&1 &
+fi
 for i in $(seq 60); do up 1433 && up 5088 && break; sleep 0.5; done
 up 1433 && up 5088
 REG=/etc/mono/registry/LocalMachine/software/tiger/zkplus

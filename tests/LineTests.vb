@@ -9,7 +9,7 @@ Imports System.Threading
 ''' stand-in, whose log gets one line per alert.
 ''' </summary>
 Public Class LineTests
-    Private Const LineLog As String = "/work/main/linenotify.log"
+    Private Shared ReadOnly LineLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../linenotify.log")
     Private Shared Pin As Integer = CInt(DateTime.Now.Ticks \ 10000000 Mod 400000) + 100000
 
     ''' <summary>
