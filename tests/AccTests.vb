@@ -7,10 +7,6 @@ Imports System.IO
 ''' line, the body).
 ''' </summary>
 Public Class AccTests
-    Private Shared Function Buf(ByVal RawUrl As String, ByVal Body As String) As String
-        Return "POST " & RawUrl & vbCrLf & vbCrLf & Body
-    End Function
-
     ''' <summary>A person number no earlier run has used.</summary>
     Private Shared Function NewPin() As Long
         Threading.Thread.Sleep(2)

@@ -11,17 +11,7 @@ Public Class AttTests
 
     ''' <summary>The buffer Mainserver.Tcp_Socket hands Client_Tcp for a cdata POST.</summary>
     Private Function Buffer(ByVal SN As String, ByVal Table As String, ByVal Body As String) As String
-        Return "POST /iclock/cdata?SN=" & SN & "&table=" & Table & "&Stamp=9999" & vbCrLf & vbCrLf & Body
-    End Function
-
-    Private Function Jpeg(ByVal Size As Integer) As Byte()
-        Using bmp As New Drawing.Bitmap(Size, Size), ms As New MemoryStream
-            Using g = Drawing.Graphics.FromImage(bmp)
-                g.Clear(Drawing.Color.SteelBlue)
-            End Using
-            bmp.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
-            Return ms.ToArray
-        End Using
+        Return Buf("/iclock/cdata?SN=" & SN & "&table=" & Table & "&Stamp=9999", Body)
     End Function
 
     ''' <summary>The ATTLOG handler as cdataProcess calls it for a machine.</summary>
@@ -121,7 +111,7 @@ Public Class AttTests
         Dim MachID As String = NewMachine(SN)
         Pin += 1
         Dim P As String = Pin.ToString
-        Dim Photo As String = Convert.ToBase64String(Jpeg(40))
+        Dim Photo As String = Convert.ToBase64String(Jpeg(40, 40))
         Dim Body As String =
             "OPLOG 4" & vbTab & "0" & vbTab & "2026-12-03 09:10:11" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf &
             "USER PIN=" & P & vbTab & "Name=Somchai Jaidee" & vbTab & "Pri=14" & vbTab & "Passwd=123" & vbTab & "Card=[0001234567]" & vbTab & "Grp=1" & vbTab & "TZ=0000000100000000" & vbTab & "Verify=0" & vbLf &
@@ -188,7 +178,7 @@ Public Class AttTests
     Public Sub AttPhoto_WritesPhotoFileAndShowPhotoRow()
         Dim SN As String = NewSN()
         NewMachine(SN)
-        Dim Img As Byte() = Jpeg(60)
+        Dim Img As Byte() = Jpeg(60, 60)
         Dim Head As Byte() = Text.Encoding.UTF8.GetBytes("PIN=20261204073005-1234.jpg" & vbLf & "SN=" & SN & vbLf & "size=" & Img.Length & vbLf & "CMD=uploadphoto" & vbNullChar)
         Dim Reply As String
         Using wc As New WebClient

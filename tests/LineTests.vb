@@ -19,10 +19,7 @@ Public Class LineTests
     Private Function Config(ByVal Person As Integer, ByVal Cmb As Integer, ByVal Mach As Integer, ByVal Image As Integer) As C_DataBase
         Sql("update ZFM_ConfigServer set chkLinePerson=@p0,chkLineCmb=@p1,chkLineMach=@p2,Ck_LineNotifyImage=@p3 where id=1", Person, Cmb, Mach, Image)
         Request("/Line/clr_Line/" & ModulClass.TDBName & "/ConfigDatabase/")
-        For i As Integer = 1 To 50
-            If Not C_DataBase.MemDB.ContainsKey(ModulClass.TDBName) Then Exit For
-            Thread.Sleep(100)
-        Next
+        Until(Function() Not C_DataBase.MemDB.ContainsKey(ModulClass.TDBName))
         Return New C_DataBase(Main).CheckDataBase(ModulClass.TDBName, ModulClass.xConRegisty)
     End Function
 
@@ -44,22 +41,11 @@ Public Class LineTests
     ''' <summary>The stand-in's log lines for a token, waiting a few seconds for Count of them.</summary>
     Private Function Alerts(ByVal Token As String, Optional ByVal Count As Integer = 1) As String()
         Dim Found As String() = {}
-        For i As Integer = 1 To 50
-            If File.Exists(LineLog) Then Found = File.ReadAllLines(LineLog).Where(Function(l) l.StartsWith("token=" & Token & vbTab)).ToArray
-            If Found.Length >= Count Then Exit For
-            Thread.Sleep(100)
-        Next
+        Until(Function()
+                  If File.Exists(LineLog) Then Found = File.ReadAllLines(LineLog).Where(Function(l) l.StartsWith("token=" & Token & vbTab)).ToArray
+                  Return Found.Length >= Count
+              End Function)
         Return Found
-    End Function
-
-    Private Function Jpeg() As Byte()
-        Using bmp As New Drawing.Bitmap(64, 48), ms As New MemoryStream
-            Using g = Drawing.Graphics.FromImage(bmp)
-                g.Clear(Drawing.Color.Orange)
-            End Using
-            bmp.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
-            Return ms.ToArray
-        End Using
     End Function
 
     <Fact>
@@ -83,7 +69,7 @@ Public Class LineTests
             Assert.Equal({"token=tokP" & SN & vbTab & Text}, Alerts("tokP" & SN))
             Assert.Equal({"token=tokD" & SN & vbTab & Text}, Alerts("tokD" & SN))
 
-            Dim Img As Byte() = Jpeg()
+            Dim Img As Byte() = Jpeg(64, 48)
             Dim Head As Byte() = Encoding.UTF8.GetBytes("PIN=" & T.AddSeconds(1).ToString("yyyyMMddHHmmss") & "-" & P & ".jpg" & vbLf & "SN=" & SN & vbLf & "size=" & Img.Length & vbLf & "CMD=uploadphoto" & vbNullChar)
             Using wc As New WebClient
                 wc.UploadData("http://127.0.0.1:" & Main.txtPort.Text & "/iclock/getrequest?SN=" & SN & "&table=ATTPHOTO&Stamp=2", Head.Concat(Img).ToArray)
@@ -126,7 +112,7 @@ Public Class LineTests
             db = Config(0, 0, 1, 1)
             Dim T2 As Date = T.AddSeconds(2)
             Scan(db, SN, MachID, T2)
-            Dim Img As Byte() = Jpeg()
+            Dim Img As Byte() = Jpeg(64, 48)
             Dim ck As New C_PhotoAcc(Main, db)
             ck.SN = SN
             Dim Buffer As String = "POST /iclock/cdata?SN=" & SN & "&table=tabledata&tablename=ATTPHOTO&count=1" & vbCrLf & vbCrLf &

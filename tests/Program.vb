@@ -72,6 +72,31 @@ Public Module Program
         End Using
     End Function
 
+    ''' <summary>Waits up to 5 s for what the program does after it has replied.</summary>
+    Public Function Until(ByVal f As Func(Of Boolean)) As Boolean
+        For i As Integer = 1 To 50
+            If f() Then Return True
+            Thread.Sleep(100)
+        Next
+        Return f()
+    End Function
+
+    ''' <summary>The buffer Mainserver.Tcp_Socket hands Client_Tcp for a POST.</summary>
+    Public Function Buf(ByVal RawUrl As String, ByVal Body As String) As String
+        Return "POST " & RawUrl & vbCrLf & vbCrLf & Body
+    End Function
+
+    ''' <summary>A small JPEG photo as terminals send them.</summary>
+    Public Function Jpeg(ByVal Width As Integer, ByVal Height As Integer) As Byte()
+        Using bmp As New Drawing.Bitmap(Width, Height), ms As New IO.MemoryStream
+            Using g = Drawing.Graphics.FromImage(bmp)
+                g.Clear(Drawing.Color.SteelBlue)
+            End Using
+            bmp.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
+            Return ms.ToArray
+        End Using
+    End Function
+
     Public Function MemDB() As C_DataBase
         Return C_DataBase.MemDB(ModulClass.TDBName)
     End Function

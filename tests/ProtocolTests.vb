@@ -5,15 +5,6 @@ Imports System.Threading
 
 ''' <summary>Jobs 15-18, 21, 22: getrequest, devicecmd, fdata/ping/rtdata, push, clr_Line, several databases.</summary>
 Public Class ProtocolTests
-    ''' <summary>Waits up to 5 s for what the program does after it has replied.</summary>
-    Private Shared Function Until(ByVal f As Func(Of Boolean)) As Boolean
-        For i As Integer = 1 To 50
-            If f() Then Return True
-            Thread.Sleep(100)
-        Next
-        Return f()
-    End Function
-
     Private Shared Function Queue(ByVal MachID As String, ByVal Cmd As String) As String
         Sql("insert into ZFP_CommanManchine(MachID,CmdContent,CmdCommitTime,User_id) values(@p0,@p1,getdate(),0)", CInt(MachID), Cmd)
         Return Sql("select max(Cmd_ID) from ZFP_CommanManchine where MachID=@p0", CInt(MachID)).Rows(0)(0).ToString

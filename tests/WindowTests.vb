@@ -136,11 +136,7 @@ Public Class WindowTests
         Dim SN As String = NewSN()
         Assert.Equal(Cmd, Request("/iclock/getrequest?SN=" & SN))
         ' The box is cleared just after the reply goes out.
-        For i As Integer = 1 To 50
-            If OnUI(Function() Main.TextBox2.Text) = "" Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.Equal("", OnUI(Function() Main.TextBox2.Text))
+        Assert.True(Until(Function() OnUI(Function() Main.TextBox2.Text) = ""))
         Assert.Contains("Send|C:CM_ID1:SET OPTIONS MachineTZ=+0700", Log)
         Assert.NotEqual(Cmd, Request("/iclock/getrequest?SN=" & SN))
         Main.CmdPhoto = "C:9:DATA UPDATE userpic PIN=1" & vbTab & "Content=AAAA"
