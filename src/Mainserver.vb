@@ -547,7 +547,11 @@ Public Class Mainserver
     Private Sub SaveFileToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveFileToolStripMenuItem.Click
         SaveTextFile()
         Dim TESTfiles As String = Application.StartupPath & "\ErrorFile\Error" & ErrorFile & ".txt"
-        System.Diagnostics.Process.Start(TESTfiles)
+        Try
+            System.Diagnostics.Process.Start(TESTfiles)
+        Catch ex As Exception
+            WriteError_To_Listbox("SaveFile:" & ex.Message & "|" & ex.StackTrace)
+        End Try
     End Sub
 
     Private Sub ClearListToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ClearListToolStripMenuItem.Click

@@ -91,9 +91,11 @@ Public Class WindowTests
             Main.WriteText_To_Listbox("shown text")
             Dim Lines As String() = {SN & " text", SN & " error", "shown error", "shown text"}
             Assert.Equal(Lines, Log)
-            ' Save File then opens the file (Process.Start), which nothing here can do: the save it starts with is called alone.
-            UI(Sub() Main.SaveTextFile())
+            ' Save File writes the file; opening it fails under Mono, which is logged and the program goes on serving.
+            UI(Sub() Main.SaveFileToolStripMenuItem.PerformClick())
             Assert.Equal(String.Concat(Lines.Select(Function(x) x & Environment.NewLine & New String("-"c, 48) & Environment.NewLine)), File.ReadAllText(ErrorFile()))
+            Assert.True(LogHas("SaveFile:"))
+            Assert.Equal("OK", Request("/iclock/ping?SN=" & SN))
             UI(Sub() Main.ClearListToolStripMenuItem.PerformClick())
             Assert.Equal(0, OnUI(Function() Main.ListBox1.Items.Count))
             Assert.Equal("", OnUI(Function() Main.TextBox1.Text))
