@@ -72,8 +72,7 @@ Public Class C_attlog
             Exit Function
         End Try
 
-        ' Row numbers start at 1. They name the parameters (@e1, @s1, ...), fill ID_TimeInout, and
-        ' tell saveattlog which row needs no leading comma.
+        ' Row numbers start at 1. They name the parameters (@e1, @s1, ...) and fill ID_TimeInout.
         CountAtLog = 1
         sb = New StringBuilder()
         sbParams = New List(Of SqlParameter)
@@ -93,12 +92,12 @@ Public Class C_attlog
                          " ( select * from (values " & sb.ToString & ") as em (PersonCardID,MachID,TimeInout,ID_TimeInout,InOutMode,VerifyMode,WorkCode,Temperature )) as b " & _
                          " where not exists (select * from ZFP_TimeInOut where ZFP_TimeInOut.PersonCardID=b.PersonCardID and  ZFP_TimeInOut.TimeInout=b.TimeInout and  ZFP_TimeInOut.MachID=b.MachID ) " & _
                          " order by b.ID_TimeInout"
-                Dim scon As New SqlConnection(MemDB.C_ConStr)
-                scon.Open()
-                Dim scom As New SqlCommand(tmpCom, scon)
-                scom.Parameters.AddRange(sbParams.ToArray())
-                scom.ExecuteNonQuery()
-                scon.Close()
+                Using scon As New SqlConnection(MemDB.C_ConStr)
+                    scon.Open()
+                    Dim scom As New SqlCommand(tmpCom, scon)
+                    scom.Parameters.AddRange(sbParams.ToArray())
+                    scom.ExecuteNonQuery()
+                End Using
             Catch ex As Exception
 
                 attlog_Process = False
@@ -275,7 +274,7 @@ Public Class C_attlog
                     sbParams.Add(New SqlParameter(pWork, CStr(workcode.Trim)))
                     sbParams.Add(New SqlParameter(pTemp, CStr(Temperature)))
                     ' The first row has no leading comma, so the VALUES list stays valid.
-                    If CountAtLog = 1 Then
+                    If sb.Length = 0 Then
                         sb.AppendLine("(" & pEnroll & "," & MachID & ",'" & iCheckCaseLogSend & "'," & CountAtLog & "," & pStatus & "," & Val(verifymode & "") & "," & pWork & "," & pTemp & ")")
                     Else
                         sb.AppendLine(",(" & pEnroll & "," & MachID & ",'" & iCheckCaseLogSend & "'," & CountAtLog & "," & pStatus & "," & Val(verifymode & "") & "," & pWork & "," & pTemp & ")")

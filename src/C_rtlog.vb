@@ -73,11 +73,11 @@ Public Class C_rtlog
                     ") as b where not exists" &
                     " (select * from ZFP_TimeInOut where ZFP_TimeInOut.PersonCardID=b.PersonCardID and  ZFP_TimeInOut.TimeInout=b.TimeInout and  ZFP_TimeInOut.MachID=b.MachID ) order by b.ID_TimeInout"
 
-                Dim MyConnection As New SqlConnection(MemDB.C_ConStr)
-                MyConnection.Open()
-                Dim cmdProcess As New SqlCommand(inst, MyConnection)
-                cmdProcess.ExecuteNonQuery()
-                MyConnection.Close()
+                Using MyConnection As New SqlConnection(MemDB.C_ConStr)
+                    MyConnection.Open()
+                    Dim cmdProcess As New SqlCommand(inst, MyConnection)
+                    cmdProcess.ExecuteNonQuery()
+                End Using
             Catch ex As Exception
                 ret = False
                 Main.WriteError_To_Listbox("rtlog:SQL:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + Chr(124) + ex.StackTrace + vbCrLf + SN + "-->" + inst)
@@ -97,11 +97,11 @@ Public Class C_rtlog
                     ") as b where not exists" &
                     " (select * from ZFP_Temperature where ZFP_Temperature.PersonCardID=b.PersonCardID and  ZFP_Temperature.TimeInout=b.TimeInout and  ZFP_Temperature.MachID=b.MachID ) order by b.ID_TimeInout"
 
-                Dim MyConnection As New SqlConnection(MemDB.C_ConStr)
-                MyConnection.Open()
-                Dim cmdProcess As New SqlCommand(inst, MyConnection)
-                cmdProcess.ExecuteNonQuery()
-                MyConnection.Close()
+                Using MyConnection As New SqlConnection(MemDB.C_ConStr)
+                    MyConnection.Open()
+                    Dim cmdProcess As New SqlCommand(inst, MyConnection)
+                    cmdProcess.ExecuteNonQuery()
+                End Using
             Catch ex As Exception
                 ret = False
                 Main.WriteError_To_Listbox("rtlog:SQL:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + Chr(124) + ex.StackTrace + vbCrLf + SN + "-->" + inst)
@@ -138,6 +138,10 @@ Public Class C_rtlog
         Dim TimeIns, TimeOuts As Date
         Try
             Try
+                usinnum8 = Nothing
+                usinnum9 = Nothing
+                usinnum10 = Nothing
+                usinnum11 = Nothing
                 If attlog.Split(vbTab).Length = 8 Then
                     UsInid = attlog.Substring(0, attlog.IndexOf(vbTab, 0))
                     stillusin1 = attlog.Substring(attlog.IndexOf(vbTab, 0) + 1)
@@ -271,7 +275,7 @@ Public Class C_rtlog
                 If Not checkList.Contains(strdtIn) Then
                     checkList.Add(strdtIn)
 
-                    If CountAtLog = 1 Then
+                    If sb.Length = 0 Then
                         sb.AppendLine(
                          "(" & SqlInteger(usinnum1) & "," & MachID &
                          ",'" & strdtTemp & "'," & CStr(CountAtLog) &
@@ -306,7 +310,7 @@ Public Class C_rtlog
                     Dim strdtTemp As String = CDateStr.ToString("yyyy-MM-dd HH:mm:ss", cien)
                     If Not checkListTemp.Contains(strdtIn) Then
                         checkListTemp.Add(strdtIn)
-                        If CountAtLogTeamp = 1 Then
+                        If sbTemp.Length = 0 Then
                             sbTemp.AppendLine(
                          "(" & SqlInteger(usinnum1) & "," & MachID &
                          ",'" & strdtTemp & "'," & CStr(CountAtLogTeamp) &

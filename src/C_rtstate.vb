@@ -73,11 +73,11 @@ Public Class C_rtstate
             ' BY uses ID_TimeInout, the CountAtLog position, only to keep arrival order; that
             ' column is not inserted.
             SQLComm = "insert into ZFP_TimeInOut(PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode)  select  PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode from  ( select * from (values " & sb.ToString() & ") as em (PersonCardID,MachID,TimeInout,ID_TimeInout,InOutMode,VerifyMode,WorkCode )) as b where not exists (select * from ZFP_TimeInOut where ZFP_TimeInOut.PersonCardID=b.PersonCardID and  ZFP_TimeInOut.TimeInout=b.TimeInout and  ZFP_TimeInOut.MachID=b.MachID ) order by b.ID_TimeInout"
-            Dim xSQLConn As New SqlClient.SqlConnection(MemDB.C_ConStr)
-            xSQLConn.Open()
-            Dim xSQLCmd As New SqlCommand(SQLComm, xSQLConn)
-            xSQLCmd.ExecuteNonQuery()
-            xSQLConn.Close()
+            Using xSQLConn As New SqlClient.SqlConnection(MemDB.C_ConStr)
+                xSQLConn.Open()
+                Dim xSQLCmd As New SqlCommand(SQLComm, xSQLConn)
+                xSQLCmd.ExecuteNonQuery()
+            End Using
         Catch ex As Exception
             Flag_Success = False
             Main.WriteError_To_Listbox("attlog:SQL:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace & vbCrLf & SN & "-->" & SQLComm)
@@ -118,7 +118,7 @@ Public Class C_rtstate
 
                 'UserID   Time      Status	VerifyType  Workcode
                 '0)      224	2017-02-09 10:37	0	1	0	11	8061
-
+                saveattlog(sItem)
             Next
 
         Catch ex As Exception
@@ -216,8 +216,8 @@ Public Class C_rtstate
             If Not checkList.Contains(CkDate) Then
                 checkList.Add(CkDate)
 
-                ' The row numbered 1 opens the VALUES list; every later row starts with a comma.
-                If CountAtLog = 1 Then
+                ' The first row appended opens the VALUES list; every later row starts with a comma.
+                If sb.Length = 0 Then
                     Select Case MemDB.Ck_Case
                         Case 13, 18
                             sb.AppendLine("(" + EnrollNumber + "," + MachID + ",'" + dDateTime.ToString("yyyy-MM-dd HH:mm:ss", cien) + "'," + CStr(CountAtLog) + ",'" + status + "'," + verifymode + ",'" + workcode.Trim + "')")

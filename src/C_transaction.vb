@@ -41,12 +41,12 @@ Public Class C_transaction
             Try
                 cmdTxt = "insert into ZFP_TimeInOut(PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature,maskflag)  select  PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature,maskflag from  ( select * from (values " & sb.ToString & ") as em (PersonCardID,MachID,TimeInout,ID_TimeInout,InOutMode,VerifyMode,WorkCode,Temperature,maskflag)) as b where not exists (select * from ZFP_TimeInOut where ZFP_TimeInOut.PersonCardID=b.PersonCardID and  ZFP_TimeInOut.TimeInout=b.TimeInout and  ZFP_TimeInOut.MachID=b.MachID ) order by b.ID_TimeInout"
 
-                Dim ConNect As New SqlClient.SqlConnection(MemDB.C_ConStr)
-                ConNect.Open()
+                Using ConNect As New SqlClient.SqlConnection(MemDB.C_ConStr)
+                    ConNect.Open()
 
-                Dim sCmd As New SqlClient.SqlCommand(cmdTxt, ConNect)
-                sCmd.ExecuteNonQuery()
-                ConNect.Close()
+                    Dim sCmd As New SqlClient.SqlCommand(cmdTxt, ConNect)
+                    sCmd.ExecuteNonQuery()
+                End Using
             Catch ex As Exception
                 Success = False
                 Main.WriteError_To_Listbox("attlog:SQL:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace & vbCrLf & SN & "-->" & cmdTxt)
@@ -57,12 +57,12 @@ Public Class C_transaction
             Try
                 cmdTxt = "insert into ZFP_Temperature(PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature,maskflag)  select  PersonCardID,MachID,TimeInout,InOutMode,VerifyMode,WorkCode,Temperature,maskflag from  ( select * from (values " & sbTemp.ToString & ") as em (PersonCardID,MachID,TimeInout,ID_TimeInout,InOutMode,VerifyMode,WorkCode,Temperature,maskflag)) as b where not exists (select * from ZFP_Temperature where ZFP_Temperature.PersonCardID=b.PersonCardID and  ZFP_Temperature.TimeInout=b.TimeInout and  ZFP_Temperature.MachID=b.MachID ) order by b.ID_TimeInout"
 
-                Dim ConNect As New SqlClient.SqlConnection(MemDB.C_ConStr)
-                ConNect.Open()
+                Using ConNect As New SqlClient.SqlConnection(MemDB.C_ConStr)
+                    ConNect.Open()
 
-                Dim sCmd As New SqlClient.SqlCommand(cmdTxt, ConNect)
-                sCmd.ExecuteNonQuery()
-                ConNect.Close()
+                    Dim sCmd As New SqlClient.SqlCommand(cmdTxt, ConNect)
+                    sCmd.ExecuteNonQuery()
+                End Using
             Catch ex As Exception
                 Success = False
                 Main.WriteError_To_Listbox("rtlog:SQL:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace & vbCrLf & SN & "-->" & cmdTxt)
@@ -135,6 +135,8 @@ label1:
             Dim temper As String
             Dim convtemper As String
             If attlog.Split(vbTab).Length = 8 Then
+                usinnum8 = Nothing
+                usinnum9 = Nothing
                 Try
                     UsInid = attlog.Substring(0, attlog.IndexOf(vbTab, 0))
 
@@ -420,7 +422,7 @@ SkipChkSec:
 
                 If checkList.Contains(checkstr) = False Then
                     checkList.Add(checkstr)
-                    If CountAtLog = 1 Then
+                    If sb.Length = 0 Then
                         sb.AppendLine("(" & Val(pin) & "," & MachID & ",'" & TimeinTemper & "'," & CountAtLog & ",'" & inoutstate & "'," & Val(verified) & ",'" & 0 & "','" & temper & "','" & maskflag & "')")
                     Else
                         sb.AppendLine(",(" & Val(pin) & "," & MachID & ",'" & TimeinTemper & "'," & CountAtLog & ",'" & inoutstate & "'," & Val(verified) & ",'" & 0 & "','" & temper & "','" & maskflag & "')")
@@ -438,7 +440,7 @@ SkipChkSec:
                     TimeinTemper = dtTemp.ToString("yyyy-MM-dd HH:mm:ss", cien)
                     If checkListTemp.Contains(checkstr) = False Then
                         checkListTemp.Add(checkstr)
-                        If CountAtLogTeamp = 1 Then
+                        If sbTemp.Length = 0 Then
                             sbTemp.AppendLine("(" & Val(pin) & "," & MachID & ",'" & TimeinTemper & "'," & CountAtLogTeamp & ",'" & inoutstate & "'," & Val(verified) & ",'" & 0 & "','" & temper & "','" & maskflag & "')")
                         Else
                             sbTemp.AppendLine(",(" & Val(pin) & "," & MachID & ",'" & TimeinTemper & "'," & CountAtLogTeamp & ",'" & inoutstate & "'," & Val(verified) & ",'" & 0 & "','" & temper & "','" & maskflag & "')")
