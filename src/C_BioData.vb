@@ -223,17 +223,17 @@ Public Class C_BioData
                 cmdix.Parameters.AddWithValue("@p7", MinorVer)
                 cmdix.Parameters.AddWithValue("@p8", Val(Format & ""))
                 cmdix.Parameters.AddWithValue("@p9", Tmp)
-                ' A failed upsert is not logged and does not stop the batch. The next line is
+                ' A failed upsert is logged and does not stop the batch. The next line is
                 ' still processed.
                 Try
                     cmdix.ExecuteNonQuery()
-                Catch ex As System.Exception
+                Finally
+                    cnnix.Close()
                 End Try
-                cnnix.Close()
             End If
 
         Catch ex As System.Exception
-
+            Main.WriteError_To_Listbox(SN & "-->BioData:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
 
 

@@ -89,9 +89,8 @@ GoOut:
 
 
         Try
-            ' Splitting on LF alone leaves any CR on the end of each line. Only the emptiness test
-            ' trims, so the last field of a record can keep that CR.
-            Dim tSpl() As String = CType(sBuffer, String).Split(CType(vbLf, Char))
+            ' CRs are dropped before splitting on LF, so the last field of a record keeps no CR.
+            Dim tSpl() As String = CType(sBuffer, String).Replace(vbCr, "").Split(CType(vbLf, Char))
             Dim sPckData As String
 
             For Each sPckData In tSpl
@@ -198,19 +197,19 @@ GoOut:
         Try
             If (Biolog.ToLower.IndexOf("pin", 0) > 0) Then
 
-                ' Prefix removal is case-sensitive and expects lower-case keys. A key in another
-                ' case stays in the value, and Val then yields 0. For example, Val("Pin=5") is 0.
-                Dim enrollid As String = EnBioid.Replace("biodata pin=", "").Replace("'", "")
-                Dim num1 As String = bionum1.Replace("no=", "").Replace("'", "")
-                Dim num2 As String = bionum2.Replace("index=", "").Replace("'", "")
+                ' Prefix removal ignores case, as the match on "biodata pin" does, so "Pin=5"
+                ' gives 5.
+                Dim enrollid As String = Replace(EnBioid, "biodata pin=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num1 As String = Replace(bionum1, "no=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num2 As String = Replace(bionum2, "index=", "", Compare:=CompareMethod.Text).Replace("'", "")
 
-                Dim num3 As String = bionum3.Replace("valid=", "").Replace("'", "")
-                Dim num4 As String = bionum4.Replace("duress=", "").Replace("'", "")
-                Dim num5 As String = bionum5.Replace("type=", "").Replace("'", "")
-                Dim num6 As String = bionum6.Replace("majorver=", "").Replace("'", "")
-                Dim num7 As String = bionum7.Replace("minorver=", "").Replace("'", "")
-                Dim num8 As String = bionum8.Replace("format=", "").Replace("'", "")
-                Dim num9 As String = bionum9.Replace("tmp=", "").Replace("'", "")
+                Dim num3 As String = Replace(bionum3, "valid=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num4 As String = Replace(bionum4, "duress=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num5 As String = Replace(bionum5, "type=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num6 As String = Replace(bionum6, "majorver=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num7 As String = Replace(bionum7, "minorver=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num8 As String = Replace(bionum8, "format=", "", Compare:=CompareMethod.Text).Replace("'", "")
+                Dim num9 As String = Replace(bionum9, "tmp=", "", Count:=1, Compare:=CompareMethod.Text).Replace("'", "")
 
 
                 ' Templates of type 9 are never stored.
@@ -248,22 +247,22 @@ GoOut:
                     commInsertUserBio.Parameters.AddWithValue("@p7", num7)
                     commInsertUserBio.Parameters.AddWithValue("@p8", CStr(Val(num8 & String.Empty)))
                     commInsertUserBio.Parameters.AddWithValue("@p9", num9)
-                    ' A failed statement is swallowed, so the template is lost without a log
-                    ' entry. Because of this catch, Close below is still reached.
+                    ' A failed statement is logged by the catch below. Finally still closes the
+                    ' connection.
                     Try
                         commInsertUserBio.ExecuteNonQuery()
-                    Catch ex As Exception
+                    Finally
+                        ConnectionDB.Close()
                     End Try
-
-                    ConnectionDB.Close()
                     Return
                 Else
                     Return
                 End If
             End If
         Catch ex As Exception
-            ' Errors in this second phase end only the current line, and the loop goes on. In the
-            ' first phase they abort the whole buffer.
+            ' Errors in this second phase are logged and end only the current line, and the loop
+            ' goes on. In the first phase they abort the whole buffer.
+            Main.WriteError_To_Listbox(SN + "-->BioData:Sql:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace)
             Return
         End Try
 
@@ -339,16 +338,16 @@ GoOut:
                     commInsertUserBio.Parameters.AddWithValue("@p9", num3)
                     Try
                         commInsertUserBio.ExecuteNonQuery()
-                    Catch ex As Exception
+                    Finally
+                        ConnectionDB.Close()
                     End Try
-
-                    ConnectionDB.Close()
                     Return
                 Else
                     Return
                 End If
             End If
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN + "-->BioData:Sql:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace)
             Return
         End Try
 

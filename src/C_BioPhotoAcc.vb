@@ -184,10 +184,12 @@ GoOut:
         If b.Length > 100000 Then
             b = CreateBioPhotoNew(b, strTmp2.Length)
         End If
-        ' A failed write is swallowed. The enrolment log and the path update below still run.
+        ' A failed write is logged, and the enrolment log and the path update below are skipped.
         Try
             File.WriteAllBytes(fileNameTmp, b)
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN + "-->Photo:Save:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace)
+            Return
         End Try
         If MemDB.Ck_Case = 2 Then
             SaveLogEnroll(strPIN, "biophoto")
@@ -219,9 +221,11 @@ GoOut:
         Dim StreamIm As System.IO.Stream = New IO.MemoryStream(bytesIm)
         Dim img As System.Drawing.Bitmap = New Bitmap(StreamIm)
         Dim s As MemoryStream = New MemoryStream()
-        Dim b As Bitmap = New Bitmap(Image.FromStream(StreamIm), 720, 1080)
+        Dim b As Bitmap = New Bitmap(img, 720, 1080)
         b.Save(s, ImageFormat.Jpeg)
         bytesIm = s.ToArray()
+        b.Dispose()
+        img.Dispose()
         StreamIm.Close()
         StreamIm.Dispose()
         s.Close()
@@ -263,7 +267,7 @@ GoOut:
             sql.Close()
             sql = Nothing
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN + "-->Photo:Sql:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace)
         End Try
     End Sub
 

@@ -112,6 +112,7 @@ Public Class C_Photo
         Try
             File.WriteAllBytes(FullFilename, ImageByte)
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             Exit Sub
         End Try
 
@@ -125,6 +126,7 @@ Public Class C_Photo
             cnCB_save.sqlParameter_Value("@p4", "NV", FullFilename.Replace(MemDB.pathPhoto, "").Replace("\", "/"))
             cnCB_save.ExecuteNonQuery()
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Sql:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
         cnCB_save.Close()
         cnCB_save = Nothing

@@ -40,14 +40,19 @@ Public Class C_PhotoAcc
         If Trim(ImageName & "") = "" Then
             Exit Sub
         End If
-        sDataInfo = sDataBody.Substring(0, sDataBody.IndexOf(vbTab, 0))
-        sDataBody = sDataBody.Substring(sDataBody.IndexOf(vbTab, 0) + 1)
-        Dim sTmp As String = sDataBody.Substring(0, sDataBody.IndexOf(vbTab, 0))
-        sDataBody = sDataBody.Substring(sDataBody.IndexOf(vbTab, 0) + 1)
+        Try
+            sDataInfo = sDataBody.Substring(0, sDataBody.IndexOf(vbTab, 0))
+            sDataBody = sDataBody.Substring(sDataBody.IndexOf(vbTab, 0) + 1)
+            Dim sTmp As String = sDataBody.Substring(0, sDataBody.IndexOf(vbTab, 0))
+            sDataBody = sDataBody.Substring(sDataBody.IndexOf(vbTab, 0) + 1)
 
-        Dim imgSize As String = sDataBody.Substring(0, sDataBody.IndexOf(vbTab, 0))
-        Dim iStartImg As String = sDataBody.Substring(sDataBody.IndexOf(vbTab, 0) + 1)
-        sImaBody = iStartImg
+            Dim imgSize As String = sDataBody.Substring(0, sDataBody.IndexOf(vbTab, 0))
+            Dim iStartImg As String = sDataBody.Substring(sDataBody.IndexOf(vbTab, 0) + 1)
+            sImaBody = iStartImg
+        Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Image Body:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
+            Exit Sub
+        End Try
         ImageName = ImageName.Replace("pin=", "")
         ' imgName(0) is read as yyyyMMddHHmmss. Characters 0-3 give the year folder, 4-7 the MMdd
         ' folder, and 8 onward the file name. The part after '-' is the person ID.
@@ -95,11 +100,13 @@ Public Class C_PhotoAcc
         End If
         ' Strips the "photo=" prefix and quotes before base64 decoding.
         Dim str1 As String = sImaBody.Replace("photo=", "").Replace("'", "")
-        Dim bytes() As Byte = Convert.FromBase64String(str1)
+        Dim bytes() As Byte = Nothing
         Try
-            ' If the write fails, nothing is recorded or forwarded.
+            ' If the decoding or the write fails, it is logged and nothing is recorded or forwarded.
+            bytes = Convert.FromBase64String(str1)
             IO.File.WriteAllBytes(FileSave, bytes)
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             Exit Sub
         End Try
         Dim xCon As New connExecute(MemDB.C_ConStr)
@@ -114,10 +121,11 @@ Public Class C_PhotoAcc
             xCon.sqlParameter_Value("@p4", "NV", FileSave.Replace(MemDB.pathPhoto, "").Replace("\", "/"))
             xCon.ExecuteNonQuery()
         Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
         xCon.Close()
         xCon = Nothing
-        ' A failed insert above is ignored, and the notification still goes out.
+        ' A failed insert above is logged, and the notification still goes out.
         If MemDB.Ck_LineNotifyPlus Then
             Dim timeStamp As String = SN & "-" & DateTaken.ToString("yyyyMMddHHmmss", ModulClass.cien)
             If MemDB.chkLineMach Then

@@ -60,9 +60,9 @@ Public Class C_oplog
                 Dim cmdInsertAtt As New SqlCommand(TmpSQLAt, conInsertAtt)
                 Try
                     cmdInsertAtt.ExecuteNonQuery()
-                Catch exa As Exception
+                Finally
+                    conInsertAtt.Close()
                 End Try
-                conInsertAtt.Close()
             Catch ex As Exception
                 oplog = False
                 Main.WriteError_To_Listbox(SN & "-->Optlog:Sql:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace & ":" & TmpSQLAt)
@@ -375,22 +375,25 @@ Public Class C_oplog
 
                 If PIN_p = "" Or TMP_p = "" Then Exit Sub
 
-                Dim TmpsqlFin As String = "IF EXISTS(select * from ZFP_BioTemplate where PersonCardID={0} and TemplateNo={1} and MajorVer={7} ) " &
-                                          vbCrLf & " update ZFP_BioTemplate set Template='{2}' where PersonCardID={0} and TemplateNo={1} and MajorVer={7} " &
+                Dim TmpsqlFin As String = "IF EXISTS(select * from ZFP_BioTemplate where PersonCardID=@p0 and TemplateNo=@p1 and MajorVer=@p7 ) " &
+                                          vbCrLf & " update ZFP_BioTemplate set Template=@p2 where PersonCardID=@p0 and TemplateNo=@p1 and MajorVer=@p7 " &
                                           vbCrLf & " else " &
-                                          vbCrLf & " INSERT INTO ZFP_BioTemplate(PersonCardID,TemplateNo,Template,TemplateIndex,ValidFlag,IsDuress,BioType,MajorVer,MinorVer,DataFormat) values('{0}',{1},'{2}','{3}','{4}',{5},'{6}','{7}','{8}','{9}')"
+                                          vbCrLf & " INSERT INTO ZFP_BioTemplate(PersonCardID,TemplateNo,Template,TemplateIndex,ValidFlag,IsDuress,BioType,MajorVer,MinorVer,DataFormat) values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9)"
                 Dim conInsertBio As New SqlConnection((MemDB.C_ConStr))
                 conInsertBio.Open()
-                Dim cmdInsertBio As New SqlCommand(String.Format(TmpsqlFin, PIN_p, FID_p, TMP_p, ValidFlag_p, IsDuress_p, BioType_p, MajorVer_p, MinorVer_p, Major1_p, Major2_p), conInsertBio)
+                Dim cmdInsertBio As New SqlCommand(TmpsqlFin, conInsertBio)
+                Dim Values_p() As String = {PIN_p, FID_p, TMP_p, ValidFlag_p, IsDuress_p, BioType_p, MajorVer_p, MinorVer_p, Major1_p, Major2_p}
+                For i As Integer = 0 To Values_p.Length - 1
+                    cmdInsertBio.Parameters.AddWithValue("@p" & i, Values_p(i))
+                Next
                 Try
                     cmdInsertBio.ExecuteNonQuery()
-                Catch ex As Exception
-
+                Finally
+                    conInsertBio.Close()
                 End Try
-                conInsertBio.Close()
             End If
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Finger:Sql:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
     End Sub
     Dim EnFaceid As String, stillface1 As String, facenum1 As String, stillface2 As String, facenum2 As String, stillface3 As String, facenum3 As String, stillface4 As String
@@ -426,23 +429,26 @@ Public Class C_oplog
                 Dim SIZE_p As String = facenum2.Replace("SIZE=", "").Replace("'", "")
                 Dim VALID_p As String = facenum3.Replace("VALID=", "").Replace("'", "")
 
-                Dim TmpsqlFace As String = "IF EXISTS(select * from ZFP_PersonFace where PersonCardID={0} AND FID={1}) " _
-                                           & vbCrLf & " update ZFP_PersonFace set Template='{2}',Size_={3},Valid_='{4}' where PersonCardID={0} AND FID={1} " _
+                Dim TmpsqlFace As String = "IF EXISTS(select * from ZFP_PersonFace where PersonCardID=@p0 AND FID=@p1) " _
+                                           & vbCrLf & " update ZFP_PersonFace set Template=@p2,Size_=@p3,Valid_=@p4 where PersonCardID=@p0 AND FID=@p1 " _
                                            & vbCrLf & "else  " _
-                                           & vbCrLf & "  INSERT INTO ZFP_PersonFace(PersonCardID,FID,Template,Size_,Valid_) values('{0}',{1},'{2}',{3},'{4}')"
+                                           & vbCrLf & "  INSERT INTO ZFP_PersonFace(PersonCardID,FID,Template,Size_,Valid_) values(@p0,@p1,@p2,@p3,@p4)"
                 Dim conInsertFace As New SqlConnection((MemDB.C_ConStr))
                 conInsertFace.Open()
-                Dim cmdInsertFace As New SqlCommand(String.Format(TmpsqlFace, PIN_p, FID_p, TMP_p, Val(SIZE_p), VALID_p), conInsertFace)
+                Dim cmdInsertFace As New SqlCommand(TmpsqlFace, conInsertFace)
+                Dim Values_p() As Object = {PIN_p, FID_p, TMP_p, Val(SIZE_p), VALID_p}
+                For i As Integer = 0 To Values_p.Length - 1
+                    cmdInsertFace.Parameters.AddWithValue("@p" & i, Values_p(i))
+                Next
                 Try
                     cmdInsertFace.ExecuteNonQuery()
-                Catch ex As Exception
-
+                Finally
+                    conInsertFace.Close()
                 End Try
-                conInsertFace.Close()
 
             End If
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Face:Sql:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
 
         End Try
     End Sub
@@ -492,7 +498,8 @@ Public Class C_oplog
         Try
             System.IO.File.WriteAllBytes(path, bytes)
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
+            Exit Sub
         End Try
         If MemDB.Ck_Case = 2 Then
             SaveLogEnroll(PIN_p, "biophoto")
@@ -505,12 +512,14 @@ Public Class C_oplog
         Dim imageBioPhoto As New System.Drawing.Bitmap(msPhoto)
         Dim ms As System.IO.MemoryStream = New IO.MemoryStream()
 
-        Dim newsize2 = New Bitmap(Image.FromStream(msPhoto), 720, 1080)
+        Dim newsize2 = New Bitmap(imageBioPhoto, 720, 1080)
         Dim graphic2 As Graphics
 
 
         newsize2.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
         biophoto = ms.ToArray()
+        newsize2.Dispose()
+        imageBioPhoto.Dispose()
         msPhoto.Close()
         msPhoto.Dispose()
         ms.Close()
@@ -559,7 +568,8 @@ Public Class C_oplog
         Try
             System.IO.File.WriteAllBytes(path, bytes)
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
+            Exit Sub
         End Try
         If MemDB.Ck_Case = 2 Then
             SaveLogEnroll(PIN_p, "userpic")
@@ -579,12 +589,14 @@ Public Class C_oplog
         Dim msPhoto As IO.Stream = New IO.MemoryStream(biophoto)
         Dim imageBioPhoto As New System.Drawing.Bitmap(msPhoto)
         Dim ms As System.IO.MemoryStream = New IO.MemoryStream()
-        Dim newsize2 = New Bitmap(Image.FromStream(msPhoto), 320, 420)
+        Dim newsize2 = New Bitmap(imageBioPhoto, 320, 420)
         Dim graphic2 As Graphics
 
 
         newsize2.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
         biophoto = ms.ToArray()
+        newsize2.Dispose()
+        imageBioPhoto.Dispose()
         msPhoto.Close()
         msPhoto.Dispose()
         ms.Close()

@@ -189,15 +189,15 @@ contfor:
                 cmdsaveF.Parameters.AddWithValue("@MajorVer", strMajorVer)
                 cmdsaveF.Parameters.AddWithValue("@MinorVer", strMinorVer)
                 cmdsaveF.Parameters.AddWithValue("@DataFormat", strDataFormat)
-                ' A failed statement is not reported, and processing continues with the next line.
+                ' A failed statement is logged, and processing continues with the next line.
                 Try
                     cmdsaveF.ExecuteNonQuery()
-                Catch inEx As Exception
+                Finally
+                    connection.Close()
                 End Try
-                connection.Close()
             End If
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Finger:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
 
     End Sub

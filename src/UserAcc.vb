@@ -172,9 +172,8 @@ Public Class C_userAcc
             If index > 0 Then
                 Try
                     ' Eleven tab-separated fields carry privilege= in field 8. Other counts use
-                    ' superauthorize= there and end at field 9. A parse failure is ignored, and
-                    ' any field not reached keeps the previous line's value because these are
-                    ' class fields.
+                    ' superauthorize= there and end at field 9. A parse failure goes to the outer
+                    ' catch, so no field keeps the previous line's value.
                     If usinlog.Split(vbTab).Length = 11 Then
                         UsInid = usinlog.Substring(0, usinlog.IndexOf(vbTab, 0))
                         stillusin1 = usinlog.Substring(usinlog.IndexOf(vbTab, 0) + 1)
@@ -220,7 +219,7 @@ Public Class C_userAcc
                     End If
 
                 Catch ex As Exception
-
+                    Throw
                 End Try
 
                 Try
@@ -469,9 +468,11 @@ Public Class C_UserPicAcc
             cont = CreateUserPicNew(cont, bionum32.Length)
         End If
         Try
-            ' A failed write is ignored, and the database path is still updated.
+            ' A failed write is logged, and the database path is not updated.
             System.IO.File.WriteAllBytes(Path2, cont)
-        Catch
+        Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
+            Exit Sub
         End Try
         ' Enrollment is logged only when Ck_Case is 2.
         If MemDB.Ck_Case = 2 Then
@@ -484,9 +485,11 @@ Public Class C_UserPicAcc
         Dim str = New System.IO.MemoryStream(imageSource)
         Dim bitmap = New System.Drawing.Bitmap(str)
         Dim ms = New System.IO.MemoryStream()
-        Dim newImage = New System.Drawing.Bitmap(System.Drawing.Image.FromStream(str), 320, 420)
+        Dim newImage = New System.Drawing.Bitmap(bitmap, 320, 420)
         newImage.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
         content = ms.ToArray()
+        newImage.Dispose()
+        bitmap.Dispose()
         str.Close()
         str.Dispose()
         ms.Close()
@@ -530,7 +533,7 @@ Public Class C_UserPicAcc
             xExe.Close()
             xExe = Nothing
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Photo:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
 
 

@@ -36,6 +36,13 @@ Public Class AccTests
         Assert.Equal(New Date(2026, 1, 15, 8, 30, 5), CDate(r("DateI")))
         Assert.Equal(57, CInt(r("PersonCardID")))
         Assert.Equal("/" & SN & "/2026/0115/083005-57.jpg", r("PathFile"))
+
+        ' A body short of its fields, and a photo that is not base64, are logged and dropped.
+        ck.attpholog(Buf("/iclock/cdata?SN=" & SN & "&table=tabledata&tablename=ATTPHOTO&count=1", "pin=20260115083006-58.jpg" & vbLf), Nothing)
+        ck.attpholog(Buf("/iclock/cdata?SN=" & SN & "&table=tabledata&tablename=ATTPHOTO&count=1",
+                         "pin=20260115083007-59.jpg" & vbTab & "sn=" & SN & vbTab & "size=9" & vbTab & "photo=#" & vbLf), Nothing)
+        Assert.True(LogHas(SN & "-->Photo:Image Body:") AndAlso LogHas(SN & "-->Photo:Save:"))
+        Assert.Equal(1, Sql("select count(*) from ZFP_ShowPhoto where SN=@p0", SN).Rows(0)(0))
     End Sub
 
     <Fact>
@@ -99,13 +106,16 @@ Public Class AccTests
         ck.MachID = MachID
         ck.usinlog(Buf("/iclock/cdata?SN=" & SN & "&table=tabledata&tablename=user&count=1",
                        "user uid=1" & vbTab & "cardno=123" & vbTab & "pin=" & Pin & vbTab & "password=9" & vbTab & "group=1" & vbTab &
-                       "starttime=0" & vbTab & "endtime=0" & vbTab & "name=Somchai Jaidee" & vbTab & "privilege=14" & vbTab & "disable=0" & vbTab & "verify=0" & vbLf))
+                       "starttime=0" & vbTab & "endtime=0" & vbTab & "name=Somchai Jaidee" & vbTab & "privilege=14" & vbTab & "disable=0" & vbTab & "verify=0" & vbLf &
+                       "user uid=2" & vbTab & "cardno=0" & vbTab & "pin=" & Pin + 1 & vbTab & "password=" & vbLf))
 
         Dim r As DataRow = Sql("select * from ZFP_Person where PersonID=@p0", Pin).Rows(0)
         Assert.Equal(Pin, CLng(r("PersonCardID")))
         Assert.Equal(Pin.ToString, r("PersonCode"))
         Assert.Equal("Somchai|Jaidee|14|9|123|1", r("FnameE") & "|" & r("LnameE") & "|" & r("privilege_") & "|" & r("pass_Word") & "|" & r("CardProx") & "|" & r("group_"))
         Assert.Equal(1, Sql("select count(*) from ZFP_Person_Machine where PersonCardID=@p0 and MachID=@p1", Pin, MachID).Rows(0)(0))
+        ' A line short of fields takes nothing from the line before it.
+        Assert.Equal(0, Sql("select count(*) from ZFP_Person where PersonID=@p0 and FnameE='Somchai'", Pin + 1).Rows(0)(0))
     End Sub
 
     <Fact>
@@ -196,12 +206,15 @@ Public Class AccTests
         ck2.SN = SN
         ck2.MachID = MachID
         ck2.Biolog(Buf("/iclock/cdata?SN=" & SN & "&table=tabledata&type=BioData",
-                       "TYPE=2" & vbTab & "NO=4" & vbTab & "PIN=" & Pin & vbTab & "TMP=U29tY2hhaQ==" & vbLf))
+                       "TYPE=2" & vbTab & "NO=4" & vbTab & "PIN=" & Pin & vbTab & "TMP=U29tY2hhaQ==" & vbLf &
+                       "BIODATA Pin=" & Pin & vbTab & "No=5" & vbTab & "Index=0" & vbTab & "Valid=1" & vbTab & "Duress=0" & vbTab &
+                       "Type=1" & vbTab & "MajorVer=12" & vbTab & "MinorVer=0" & vbTab & "Format=0" & vbTab & "Tmp=QUJD" & vbCrLf))
 
         Dim t As DataTable = Sql("select TemplateNo,BioType,MajorVer,Template from ZFP_BioTemplate where PersonCardID=@p0 order by TemplateNo", Pin)
-        Assert.Equal(2, t.Rows.Count)
+        Assert.Equal(3, t.Rows.Count)
         Assert.Equal("3|1|12|SmFpZGVl", String.Join("|", t.Rows(0).ItemArray))
         Assert.Equal("4|2|10|U29tY2hhaQ==", String.Join("|", t.Rows(1).ItemArray))
+        Assert.Equal("5|1|12|QUJD", String.Join("|", t.Rows(2).ItemArray))
     End Sub
 
     <Fact>
@@ -227,18 +240,20 @@ Public Class AccTests
         Dim MachID As String = NewMachine(SN, "acc")
         Sql("update ZFM_Machine set MachName='Gate' where MachID=@p0", MachID)
         Dim sBuffer As String = Buf("/iclock/registry?SN=" & SN,
-                                    "DeviceType=acc,~DeviceName=Panel,FirmVer=AC Ver 4.7.8,PushVersion=Ver 2.0.33,CommType=ethernet,LockCount=2,ReaderCount=4,AuxInCount=2,AuxOutCount=2,IPAddress=10.0.0.9" & vbLf)
-        ' Client_Tcp.registry passes on panels with more than one lock (LockCount=2 here).
+                                    "DeviceType=acc,~DeviceName=Panel,FirmVer=AC Ver 4.7.8,PushVersion=Ver 2.0.33,CommType=ethernet,IPAddress=10.0.0.9" & vbLf &
+                                    "LockCount=4,ReaderCount=8,AuxInCount=4,AuxOutCount=4" & vbLf)
+        ' Client_Tcp.registry passes on panels with more than one lock (LockCount=4 here).
         Dim ck As New C_Registry(Program.Main, MemDB())
         ck.SN = SN
         ck.MachID = MachID
         ck.Devicecmd_Process(sBuffer, False)
 
-        Assert.Equal("2|4", String.Join("|", Sql("select LockCount,ReaderCount from ZFM_Machine where MachID=@p0", MachID).Rows(0).ItemArray))
+        Assert.Equal("4|8", String.Join("|", Sql("select LockCount,ReaderCount from ZFM_Machine where MachID=@p0", MachID).Rows(0).ItemArray))
         Dim d As DataTable = Sql("select DoorNo,DoorName from ZFP_Door where MachID=@p0 order by DoorNo", MachID)
-        Assert.Equal("1|Gate - 1;2|Gate - 2", String.Join(";", d.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
+        Assert.Equal("1|Gate - 1;2|Gate - 2;3|Gate - 3;4|Gate - 4", String.Join(";", d.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
+        ' Two readers a door, In then Out.
         Dim rd As DataTable = Sql("select DoorNo,ReaderNo,ReaderName,InOutMode from ZFP_Reader where MachID=@p0 order by ReaderNo", MachID)
-        Assert.Equal("1|1|Gate - 1 - In|In;1|2|Gate - 1 - Out|Out;2|3|Gate - 2 - In|In;2|4|Gate - 2 - Out|Out",
+        Assert.Equal("1|1|Gate - 1 - In|In;1|2|Gate - 1 - Out|Out;2|3|Gate - 2 - In|In;2|4|Gate - 2 - Out|Out;3|5|Gate - 3 - In|In;3|6|Gate - 3 - Out|Out;4|7|Gate - 4 - In|In;4|8|Gate - 4 - Out|Out",
                      String.Join(";", rd.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
     End Sub
 
@@ -271,12 +286,12 @@ Public Class AccTests
         ck.SN = SN
         ck.MachID = MachID
         ck.Devicecmd_Process(Buf("/iclock/querydata?SN=" & SN & "&type=options&cmdid=6&tablename=options&count=1&packcnt=1&packidx=1",
-                                 "~DeviceName=Panel,LockCount=2,ReaderCount=4,FirmVer=AC Ver 4.7.8,IPAddress=10.0.0.9,~ZKFPVersion=10" & vbLf &
+                                 "~DeviceName=Panel,LockCount=4,ReaderCount=8,FirmVer=AC Ver 4.7.8,IPAddress=10.0.0.9,~ZKFPVersion=10" & vbLf &
                                  "~SerialNumber=" & SN & ",IRTempDetectionFunOn=1,EnalbeIRTempDetection=1,IRTempThreshold=37.5,EnalbeMaskDetection=1,IRTempUnit=0" & vbLf))
 
-        Assert.Equal("2|4|10.0.0.9|AC Ver 4.7.8|Panel|10|True", String.Join("|", Sql("select LockCount,ReaderCount,IPAddress,FWVersion,DeviceName,FPVersion,IRTempDetectionFunOn from ZFM_Machine where MachID=@p0", MachID).Rows(0).ItemArray))
-        Assert.Equal(2, Sql("select count(*) from ZFP_Door where MachID=@p0", MachID).Rows(0)(0))
-        Assert.Equal(4, Sql("select count(*) from ZFP_Reader where MachID=@p0", MachID).Rows(0)(0))
+        Assert.Equal("4|8|10.0.0.9|AC Ver 4.7.8|Panel|10|True", String.Join("|", Sql("select LockCount,ReaderCount,IPAddress,FWVersion,DeviceName,FPVersion,IRTempDetectionFunOn from ZFM_Machine where MachID=@p0", MachID).Rows(0).ItemArray))
+        Assert.Equal(4, Sql("select count(*) from ZFP_Door where MachID=@p0", MachID).Rows(0)(0))
+        Assert.Equal(8, Sql("select count(*) from ZFP_Reader where MachID=@p0", MachID).Rows(0)(0))
         Assert.Equal("1|37.5|1|0", String.Join("|", Sql("select EnalbeIRTempDetection,IRTempThreshold,EnalbeMaskDetection,IRTempUnit from ZFP_ConfigTemp where MachID=@p0", MachID).Rows(0).ItemArray))
     End Sub
 
