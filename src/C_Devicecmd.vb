@@ -80,14 +80,14 @@ Public Class C_Devicecmd
         Try
             ' With Val, an empty MachID becomes 0, so the insert selects no machine.
             cmdsqlStr = "insert into [ZFP_CommanManchine]([MachID],[CmdContent],[CmdCommitTime],[User_id])  select MachID,'REBOOT',GETDATE(),0 from ZFM_Machine with(nolock) where machid = " & Val(MachID & "")
-            Dim conn As New SqlConnection(MemDB.C_ConStr)
-            conn.Open()
-            Dim cmd As New SqlCommand(cmdsqlStr, conn)
-            cmd.ExecuteNonQuery()
-            conn.Close()
+            Using conn As New SqlConnection(MemDB.C_ConStr)
+                conn.Open()
+                Dim cmd As New SqlCommand(cmdsqlStr, conn)
+                cmd.ExecuteNonQuery()
+            End Using
 
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Reboot:Sql:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
     End Sub
     Public Sub Devprocess(ByVal sBuffer As String)

@@ -205,7 +205,9 @@ Public Class C_Machine
                     Try
                         xCon.ExecuteNonQuery()
                     Catch ex As Exception
-
+                        ' Without the row the select would never end the loop, so the outer
+                        ' catch logs the failure instead.
+                        Throw
                     End Try
                     MachID = ""
                     SN_Code = ""

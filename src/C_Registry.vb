@@ -70,7 +70,7 @@ Public Class C_Registry
                 End If
 
                 Try
-                    If stmpp.IndexOf("LockCount") > 0 Then
+                    If stmpp.IndexOf("LockCount") >= 0 Then
                         Dim TmpStr As String
                         TmpStr = sBuffer.Substring(sBuffer.IndexOf("LockCount=") + 10)
                         TmpStr = TmpStr.Split(","c)(0)
@@ -79,6 +79,8 @@ Public Class C_Registry
                         End If
                     End If
                 Catch ex As Exception
+                    ' UpdateInfo has logged the line; its "exit loop" ends the loop here.
+                    Throw
                 End Try
             Next
 
@@ -91,7 +93,7 @@ Public Class C_Registry
 
     Dim tmp() As String
     Sub UpdateInfo(ByVal Datainfo As String)
-
+        Dim cn As SqlConnection = Nothing
         Try
             tmp = Datainfo.Split(ControlChars.Lf)
             Dim LockCount As String = ""
@@ -107,7 +109,7 @@ Public Class C_Registry
                 ReaderCount = TmpStr.Split(","c)(0)
             End If
 
-            Dim cn As New SqlConnection(MemDB.C_ConStr)
+            cn = New SqlConnection(MemDB.C_ConStr)
             Dim dtb1 As New DataTable
             Dim SDadpt_1 = New SqlDataAdapter("select MachID,MachName,SN,IPAddress from ZFM_Machine Where MachID=" & Val(MachID & "") & "", cn)
             SDadpt_1.Fill(dtb1)
@@ -120,7 +122,7 @@ Public Class C_Registry
                     objcmd3.Parameters.AddWithValue("@ReaderCount", ReaderCount)
                     objcmd3.ExecuteNonQuery()
                 Catch ex As Exception
-
+                    Main.WriteError_To_Listbox(SN & "-->Info:Save:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
                 End Try
                 Dim cntReader As Integer = 0
                 For LoopDoor As Integer = 1 To Val(LockCount)
@@ -147,7 +149,7 @@ Public Class C_Registry
 
                     End If
 
-                    For LoopReader As Integer = 1 To Val(LockCount)
+                    For LoopReader As Integer = 1 To Val(ReaderCount) \ Val(LockCount)
                         cntReader += 1
                         Dim InOut As String = ""
                         If cntReader = 1 Or cntReader = 3 Or cntReader = 5 Or cntReader = 7 Then
@@ -180,6 +182,7 @@ Public Class C_Registry
             End If
 
         Catch ex As Exception
+            If cn IsNot Nothing Then cn.Close()
             Main.WriteError_To_Listbox(SN & "-->Info:Save:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             Dim FileErr As String = Application.StartupPath & "\ErrorFile\" & Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorAttLog" & SN & ".txt"
             System.IO.File.AppendAllText(FileErr, temp & vbCrLf & "---xxxxxxxxxx---:" & iLoop & vbCrLf & Datainfo & vbCrLf & Datainfo.Length, System.Text.Encoding.UTF8)

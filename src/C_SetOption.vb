@@ -116,18 +116,18 @@ Public Class C_SetOption
             Try
                 Main.ExecuteNonQuery()
             Catch ex As Exception
-
+                Me.Main.WriteError_To_Listbox(SN & "-->Info:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             End Try
             local.Close()
             UpdateDoor(Locknumber, Readernumber)
-        Catch
-
+        Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Info:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
 
     End Sub
     Public Sub UpdateDoor(ByVal LockCount As String, ByVal ReaderCount As String)
+        Dim Conn As New SqlClient.SqlConnection(MemDB.C_ConStr)
         Try
-            Dim Conn As New SqlClient.SqlConnection(MemDB.C_ConStr)
             Dim dt As New DataTable
             Dim dap As New SqlClient.SqlDataAdapter("select MachID,MachName,SN,IPAddress from ZFM_Machine Where MachID=" & Val(MachID & "") & "", Conn)
             dap.Fill(dt)
@@ -166,7 +166,7 @@ Public Class C_SetOption
 
                         End Try
                     End If
-                    For k As Integer = 1 To Val(LockCount)
+                    For k As Integer = 1 To Val(ReaderCount) \ Val(LockCount)
                         ReaderID += 1
                         Dim FromTo As String = ""
                         If ReaderID = 1 Or ReaderID = 3 Or ReaderID = 5 Or ReaderID = 7 Then FromTo = "In"
@@ -198,6 +198,7 @@ Public Class C_SetOption
             End If
 
         Catch ex As Exception
+            Conn.Close()
             Main.WriteError_To_Listbox(SN & "-->Info:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
     End Sub
@@ -274,8 +275,8 @@ Public Class C_SetOption
                 Main.Parameters.AddWithValue("@MachID", MachID)
                 Main.ExecuteNonQuery()
             End If
-        Catch
-
+        Catch ex As Exception
+            Main.WriteError_To_Listbox(SN & "-->Door:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
         Conn.Close()
     End Sub
@@ -313,7 +314,7 @@ Public Class C_SetOption
             End If
 
         Catch ex As Exception
-
+            Main.WriteError_To_Listbox(SN & "-->Info:Save:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
         End Try
         Local.Close()
     End Sub
