@@ -63,13 +63,14 @@ Public Class C_DataBase
             Return C_DataBase.MemDB.Item(xDB)
         End If
         Dim dr As IDataReader
+        Dim connex As connExecute = Nothing
         Dim Path_server As String
         Me.TDBName = xDB
         If ConStr <> "" Then
             Me.C_ConStr = ConStr
         End If
         Try
-            Dim connex As New connExecute(ConStr)
+            connex = New connExecute(ConStr)
             connex.Open()
             dr = connex.ExecuteReader("select * from ZFP_ExportFormat where ExportID=4 ", Nothing, CommandBehavior.Default)
             Me.formatpersonCode = "00000"
@@ -80,13 +81,14 @@ Public Class C_DataBase
             dr.Close()
             connex.Close()
         Catch ex As Exception
+            If connex IsNot Nothing Then connex.Close()
         End Try
-        If Me.formatpersonCode.Trim = "" Then
+        If (Me.formatpersonCode & "").Trim = "" Then
             Me.formatpersonCode = "00000"
         End If
 
         Try
-            Dim connex As New connExecute(ConStr)
+            connex = New connExecute(ConStr)
             connex.Open()
             dr = connex.ExecuteReader("select top 1 * from ZFM_Case ", Nothing, CommandBehavior.Default)
             Do While dr.Read
@@ -97,16 +99,17 @@ Public Class C_DataBase
             dr.Close()
             connex.Close()
         Catch ex As Exception
+            If connex IsNot Nothing Then connex.Close()
         End Try
 
 
         Try
-            Dim connex As New connExecute(ConStr)
+            connex = New connExecute(ConStr)
             connex.Open()
             dr = connex.ExecuteReader("select * from ZFM_ConfigServer Where id=1", Nothing, CommandBehavior.Default)
             Do While dr.Read
                 Path_server = dr.Item("Path_server") & ""
-                If dr.Item("Ck_TigerDB") = True Then
+                If Not IsDBNull(dr.Item("Ck_TigerDB")) AndAlso dr.Item("Ck_TigerDB") = True Then
                     Me.Ck_TigerDB = True
                 Else
                     Me.Ck_TigerDB = False
@@ -172,6 +175,7 @@ Public Class C_DataBase
             dr.Close()
             connex.Close()
         Catch ex As Exception
+            If connex IsNot Nothing Then connex.Close()
         End Try
         If Me.Ck_LineNotifyPlus = True Then
             Try

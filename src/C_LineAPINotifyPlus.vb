@@ -199,7 +199,7 @@ Public Class C_LineAPINotifyPlus
                     End If
                     Mem_LineUID.Add(Keyname, New Line_PersonPlus With {.UID = dr("UID") & "",
                                     .LastTime = Date.Now.AddMinutes(-1), .Name_Surname = dr("FnameT") & "" & " " & dr("LnameT") & "",
-                                    .UIDGroup = dr("UIDGroup") & "", .DatabaseName = xDBName.TDBName, .DepartmentName = Val(dr("Cmb1ID") & "")})
+                                    .UIDGroup = dr("UIDGroup") & "", .DatabaseName = xDBName.TDBName, .DepartmentName = dr("Cmb1ID") & ""})
                     With Mem_LineUID(xDBName.TDBName & "_" & personCode)
 
                     End With
@@ -410,6 +410,8 @@ Public Class C_LineAPINotifyPlus
         b1.Save(rStream, System.Drawing.Imaging.ImageFormat.Jpeg)
 
         Dim convertedimagebytes = rStream.ToArray
+        b1.Dispose()
+        Thumb.Dispose()
         imgStream.Close()
         imgStream.Dispose()
 
@@ -442,7 +444,7 @@ Public Class C_LineAPINotifyPlus
             httpClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             httpClient.Headers.Add("Authorization", "Bearer " & LineUID)
 
-            Dim byteArray = Encoding.UTF8.GetBytes("message=" & StrMessage)
+            Dim byteArray = Encoding.UTF8.GetBytes("message=" & WebUtility.UrlEncode(StrMessage))
             Dim byteResponse = httpClient.UploadData(New Uri(StrURL), "POST", byteArray)
 
             strError = "OK"
@@ -635,7 +637,7 @@ Public Class C_LineAPINotifyPlus
                 End With
             End If
         Catch ex As Exception
-            Dim aaa As Exception = ex
+            xMain.WriteError_To_Listbox("LineNotify:Image:" & ex.Message & "|" & ex.StackTrace)
 
         End Try
     End Sub
@@ -722,7 +724,7 @@ Public Class C_LineAPINotifyPlus
                 End With
             End If
         Catch ex As Exception
-            Dim aaa As Exception = ex
+            xMain.WriteError_To_Listbox("LineNotify:Image:" & ex.Message & "|" & ex.StackTrace)
 
         End Try
 

@@ -247,7 +247,7 @@ Public Class Client_Tcp
 
 
         Catch ex2 As Exception
-
+            Main.WriteError_To_Listbox("Clr Line:" & ex2.Message & "|" & ex2.StackTrace)
         End Try
 
 

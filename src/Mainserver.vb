@@ -44,9 +44,13 @@ Public Class Mainserver
             Dim ck As Integer = 0
             While sdr.Read
                 Dim Con As String = "server=" & sdr("ServerName") & "" & ";database=" & sdr("TDBName") & "" & ";uid=" & sdr("UserID") & "" & ";pwd=" & sdr("PWD") & "" & ";application name=TigerWebServer_app"
-                CreateTable(Con)
-                LoadConfigbyDB(sdr("TDBName") & "", Con)
-                ck = ck + 1
+                Try
+                    CreateTable(Con)
+                    LoadConfigbyDB(sdr("TDBName") & "", Con)
+                    ck = ck + 1
+                Catch ex As Exception
+                    WriteError_To_Listbox("LoadDBOnServer:" & sdr("TDBName") & ":" & ex.Message & "|" & ex.StackTrace)
+                End Try
             End While
             If ck = 0 Or ck = 1 Then
                 CreateTable(xConRegisty)
@@ -181,13 +185,13 @@ Public Class Mainserver
             con.sqlStr = "update ZFM_Machine set IRTempDetectionFunOn=0 "
             con.cmdTxt()
             con.ExecuteNonQuery()
-            Dim conCim As New SqlConnection(C_ConStr)
-            conCim.Open()
-            Dim cmd As String = "GET OPTIONS ~SerialNumber,ComPwd,PhotoFunOn,AutoServerFunOn,MaskDetectionFunOn,IRTempDetectionFunOn,EnalbeIRTempDetection,EnableNormalIRTempPass,EnalbeMaskDetection,EnableWearMaskPass,IRTempThreshold,IRTempUnit,EnableUnregisterPass,EnableTriggerAlarm,IRTempCorrection"
-            sqlStr = "INSERT INTO ZFP_CommanManchine (MachID,CmdContent) SELECT MachID ,'" & cmd & "' FROM ZFM_Machine where isNotFaceRegconize=0"
-            Dim cmdCim As New SqlCommand(sqlStr, conCim)
-            cmdCim.ExecuteNonQuery()
-            conCim.Close()
+            Using conCim As New SqlConnection(C_ConStr)
+                conCim.Open()
+                Dim cmd As String = "GET OPTIONS ~SerialNumber,ComPwd,PhotoFunOn,AutoServerFunOn,MaskDetectionFunOn,IRTempDetectionFunOn,EnalbeIRTempDetection,EnableNormalIRTempPass,EnalbeMaskDetection,EnableWearMaskPass,IRTempThreshold,IRTempUnit,EnableUnregisterPass,EnableTriggerAlarm,IRTempCorrection"
+                sqlStr = "INSERT INTO ZFP_CommanManchine (MachID,CmdContent) SELECT MachID ,'" & cmd & "' FROM ZFM_Machine where isNotFaceRegconize=0"
+                Dim cmdCim As New SqlCommand(sqlStr, conCim)
+                cmdCim.ExecuteNonQuery()
+            End Using
         Catch ex As Exception
         End Try
         Try
@@ -396,34 +400,37 @@ Public Class Mainserver
         If "01:05" = Now.ToString("HH:mm", CIEn) Then
             If Not ckDateTime = True Then
                 Timer1.Stop()
-                Dim FolderPath As String = Application.StartupPath & "\ErrorFile"
-                Dim di As New IO.DirectoryInfo(FolderPath)
-                Dim diar1 As IO.FileInfo() = di.GetFiles
-                Dim dra As IO.FileInfo
-                Dim xArrFileName() As IO.FileInfo = (From p As IO.FileInfo In diar1 Order By p.CreationTime).ToArray
-                Dim cks As Integer = 1
                 Try
-                    For Each dra In xArrFileName
-                        If dra.LastWriteTime < Now.AddMonths(-1) Then
-                            If cks > 1000 Then
-                                Exit For
+                    Dim FolderPath As String = Application.StartupPath & "\ErrorFile"
+                    Dim di As New IO.DirectoryInfo(FolderPath)
+                    Dim diar1 As IO.FileInfo() = di.GetFiles
+                    Dim dra As IO.FileInfo
+                    Dim xArrFileName() As IO.FileInfo = (From p As IO.FileInfo In diar1 Order By p.CreationTime).ToArray
+                    Dim cks As Integer = 1
+                    Try
+                        For Each dra In xArrFileName
+                            If dra.LastWriteTime < Now.AddMonths(-1) Then
+                                If cks > 1000 Then
+                                    Exit For
+                                End If
+                                My.Computer.FileSystem.DeleteFile(dra.FullName)
+                                cks = cks + 1
                             End If
-                            My.Computer.FileSystem.DeleteFile(dra.FullName)
-                            cks = cks + 1
-                        End If
 
-                    Next
-                Catch ex As Exception
+                        Next
+                    Catch ex As Exception
+                    End Try
+                    If C_DataBase.MemDB IsNot Nothing Then
+                        Dim xDb As C_DataBase
+                        For Each xDb In C_DataBase.MemDB.Values
+                            Del_DatabyDatabase(xDb)
+                            Call ChkProface(xDb)
+                        Next
+                    End If
+                    ckDateTime = True
+                Finally
+                    Timer1.Start()
                 End Try
-                If C_DataBase.MemDB IsNot Nothing Then
-                    Dim xDb As C_DataBase
-                    For Each xDb In C_DataBase.MemDB.Values
-                        Del_DatabyDatabase(xDb)
-                        Call ChkProface(xDb)
-                    Next
-                End If
-                ckDateTime = True
-                Timer1.Start()
             End If
         Else
             ckDateTime = False
@@ -433,14 +440,17 @@ Public Class Mainserver
         If "23:30" = Now.ToString("HH:mm", CIEn) Then
             If Not ckBkDB = True Then
                 Timer1.Stop()
-                If C_DataBase.MemDB IsNot Nothing Then
-                    Dim xDb As C_DataBase
-                    For Each xDb In C_DataBase.MemDB.Values
-                        BackupDB(xDb)
-                    Next
-                End If
-                ckBkDB = True
-                Timer1.Start()
+                Try
+                    If C_DataBase.MemDB IsNot Nothing Then
+                        Dim xDb As C_DataBase
+                        For Each xDb In C_DataBase.MemDB.Values
+                            BackupDB(xDb)
+                        Next
+                    End If
+                    ckBkDB = True
+                Finally
+                    Timer1.Start()
+                End Try
             End If
         Else
             ckBkDB = False

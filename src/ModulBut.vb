@@ -27,7 +27,7 @@ Module ModulBut
             TSVName = R.GetValue("ServerName")
             TDBName = R.GetValue("DatabaseName") & ""
             TUID = R.GetValue("UserID")
-            TPW = R.GetValue("Password")
+            TPW = R.GetValue("Password") & ""
             ' A leading "#" marks an encrypted password. The marker is removed before decrypting.
             If TPW.StartsWith("#") AndAlso TPW.Length > 0 Then
                 Dim mc As New MyCrypt
@@ -52,6 +52,7 @@ Module ModulBut
             Catch ex As Exception
                 Auten = ""
             End Try
+            R.Close()
 
 
             ' The module fields are only overwritten after every registry read succeeded. On

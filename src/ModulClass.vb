@@ -58,6 +58,7 @@ Module ModulClass
             rd.Close()
             cnExecuteTiger.Close()
         Catch ex As Exception
+            If cnExecuteTiger IsNot Nothing Then cnExecuteTiger.Close()
         End Try
     End Function
 

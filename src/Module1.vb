@@ -90,9 +90,9 @@ Module Module1
         sBuffer = sBuffer & "Accept-Ranges: bytes" & vbCrLf
         ' DayOfWeek.ToString gives the English enum name regardless of culture, so "Monday"
         ' becomes "Mon".
-        Dim d1 As String = DateTime.Now.DayOfWeek.ToString.Remove(3)
+        Dim d1 As String = DateTime.UtcNow.DayOfWeek.ToString.Remove(3)
         ' Months are mapped by hand so the names stay English whatever the current culture.
-        Dim d2 As String = DateTime.Now.Month.ToString
+        Dim d2 As String = DateTime.UtcNow.Month.ToString
         If d2 = "1" Then
             d2 = "Jan"
         End If
@@ -130,10 +130,10 @@ Module Module1
             d2 = "Dec"
         End If
 
-        ' The hour is taken one hour back from local time. Minutes and seconds are not shifted.
-        Dim d3 As String = DateTime.Now.AddHours(-1).Hour.ToString
-        Dim d4 As String = DateTime.Now.Minute.ToString
-        Dim d5 As String = DateTime.Now.Second.ToString
+        ' The date and time are given in UTC, as the GMT label says.
+        Dim d3 As String = DateTime.UtcNow.Hour.ToString
+        Dim d4 As String = DateTime.UtcNow.Minute.ToString
+        Dim d5 As String = DateTime.UtcNow.Second.ToString
         If d3.Length = 1 Then
             d3 = "0" & d3
         End If
@@ -143,7 +143,7 @@ Module Module1
         If d5.Length = 1 Then
             d5 = "0" & d5
         End If
-        sBuffer = sBuffer & "Date: " & d1 & ", " & DateTime.Now.Day & " " & d2 & " " & DateTime.Now.Year & " " & d3 & ":" & d4 & ":" & d5 & " GMT" & vbCrLf
+        sBuffer = sBuffer & "Date: " & d1 & ", " & DateTime.UtcNow.Day & " " & d2 & " " & DateTime.UtcNow.Year & " " & d3 & ":" & d4 & ":" & d5 & " GMT" & vbCrLf
         ' The blank line after Content-Length ends the header block.
         sBuffer = sBuffer & "Content-Length: " & iTotBytes & vbCrLf & vbCrLf
         Dim sendData As Byte()

@@ -52,7 +52,7 @@ Public Class LineTests
     Public Sub LineAlerts_ScanSendsPersonAndDepartmentTextThenPhotoSendsTheirImages()
         Dim SN As String = NewSN()
         Dim MachID As String = NewMachine(SN)
-        Sql("update ZFM_Machine set MachName=@p0 where SN=@p1", "Gate " & SN, SN)
+        Sql("update ZFM_Machine set MachName=@p0 where SN=@p1", "Gate 1&2 " & SN, SN)
         Dim P As String = NewPerson("tokP" & SN, "tokD" & SN)
         Dim NoToken As String = NewPerson("", "")
         Try
@@ -61,11 +61,11 @@ Public Class LineTests
             Dim ck As New C_attlog(Main, db)
             ck.SN = SN
             ck.MachID = MachID
-            ck.MachName = "Gate " & SN
+            ck.MachName = "Gate 1&2 " & SN
             Assert.True(ck.attlog_Process("POST /iclock/cdata?SN=" & SN & "&table=ATTLOG&Stamp=1" & vbCrLf & vbCrLf &
                                           P & vbTab & T.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & "0" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf &
                                           NoToken & vbTab & T.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & "0" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbLf))
-            Dim Text As String = "message=รหัสบัตรรูด : " & P & "\nชื่อ : สมชาย ใจดี\nวันที่ : " & T.ToString("dd/MMMM/yyyy HH:mm", New CultureInfo("th-TH")) & "\nชื่อเครื่อง : Gate " & SN & "\n" & vbTab & "image=0"
+            Dim Text As String = "message=รหัสบัตรรูด : " & P & "\nชื่อ : สมชาย ใจดี\nวันที่ : " & T.ToString("dd/MMMM/yyyy HH:mm", New CultureInfo("th-TH")) & "\nชื่อเครื่อง : Gate 1&2 " & SN & "\n" & vbTab & "image=0"
             Assert.Equal({"token=tokP" & SN & vbTab & Text}, Alerts("tokP" & SN))
             Assert.Equal({"token=tokD" & SN & vbTab & Text}, Alerts("tokD" & SN))
 

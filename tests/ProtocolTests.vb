@@ -149,18 +149,20 @@ Public Class ProtocolTests
         End If
         Dim SN As String = NewSN()
         Dim Other As String = NewSN()
+        Dim Gone As String = NewSN()
         Dim ConStr As String = "server=127.0.0.1;database=" & DB2 & ";uid=sa;pwd=calbenor"
         Try
             Using cn As New SqlConnection(ModulClass.xConMicrosoftDataBase)
                 cn.Open()
-                Dim cmd As New SqlCommand("insert into REG_Machine(SN,TDBName,ServerName,UserID,PWD,Status) values(@SN,@DB,'127.0.0.1','sa','calbenor',1)", cn)
+                Dim cmd As New SqlCommand("insert into REG_Machine(SN,TDBName,ServerName,UserID,PWD,Status) values(@SN,@DB,'127.0.0.1','sa','calbenor',1),(@Gone,'AAGone','127.0.0.1,1','sa','x',1)", cn)
                 cmd.Parameters.AddWithValue("@SN", SN)
+                cmd.Parameters.AddWithValue("@Gone", Gone)
                 cmd.Parameters.AddWithValue("@DB", DB2)
                 cmd.ExecuteNonQuery()
             End Using
-            ' As LoadDBOnServer does for each database of REG_Machine.
-            Main.CreateTable(ConStr & ";application name=TigerWebServer_app")
-            Main.LoadConfigbyDB(DB2, ConStr & ";application name=TigerWebServer_app")
+            ' A database that can't be reached is logged, and the others still load.
+            Main.LoadDBOnServer()
+            Assert.True(LogHas("LoadDBOnServer:AAGone:"))
 
             Assert.StartsWith("GET OPTION FROM: " & SN, Request("/iclock/cdata?SN=" & SN & "&options=all"))
             Assert.True(LogHas(SN & "--> มีในระบบ [" & DB2 & "]"))
@@ -178,8 +180,9 @@ Public Class ProtocolTests
             C_DataBase.MemDB.Remove(DB2)
             Using cn As New SqlConnection(ModulClass.xConMicrosoftDataBase)
                 cn.Open()
-                Dim cmd As New SqlCommand("delete from REG_Machine where SN=@SN", cn)
+                Dim cmd As New SqlCommand("delete from REG_Machine where SN in (@SN,@Gone)", cn)
                 cmd.Parameters.AddWithValue("@SN", SN)
+                cmd.Parameters.AddWithValue("@Gone", Gone)
                 cmd.ExecuteNonQuery()
             End Using
         End Try
