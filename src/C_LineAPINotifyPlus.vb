@@ -6,7 +6,6 @@ Imports System.Data
 Imports System.IO
 Imports System.Drawing
 Imports System.Drawing.Imaging
-Imports XPCommonControls
 Imports System.Net.Http
 
 

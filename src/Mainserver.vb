@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.IO.Ports
 Imports System.Text
 Imports System.Globalization
-Imports CalbeNor.ClsMachine
 Imports System.Threading
 Imports System.Threading.Thread
 Imports System.Security
