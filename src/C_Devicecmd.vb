@@ -101,9 +101,9 @@ Public Class C_Devicecmd
                 ' by the caller.
                 If iLoop > 500 Then
                     Main.WriteError_To_Listbox(SN + "-->" + Format(Now, "dd-MMM-yyy HH:mm ") & " Device Loop Error ")
-                    Dim sDate As String
-                    sDate = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorDeviceOverLoop" & SN & ".txt"
-                    System.IO.File.AppendAllText(sDate, (temp + vbCrLf), System.Text.Encoding.UTF8)
+                    Dim ErrorfilePath As String
+                    ErrorfilePath = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorDeviceOverLoop" & SN & ".txt"
+                    System.IO.File.AppendAllText(ErrorfilePath, (temp + vbCrLf), System.Text.Encoding.UTF8)
                     Exit Sub
                 End If
                 If line.Trim() = "" Then
@@ -129,10 +129,10 @@ Public Class C_Devicecmd
                 End If
             Next
         Catch ex3 As Exception
-            Dim sDate As String
-            sDate = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorDevprocess" & SN & ".txt"
+            Dim ErrorfilePath As String
+            ErrorfilePath = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorDevprocess" & SN & ".txt"
             temp = ex3.Message & Chr(13) & Chr(10) & ex3.StackTrace & Chr(13) & Chr(10) & temp
-            System.IO.File.AppendAllText(sDate, (temp + vbCrLf), System.Text.Encoding.UTF8)
+            System.IO.File.AppendAllText(ErrorfilePath, (temp + vbCrLf), System.Text.Encoding.UTF8)
         End Try
     End Sub
     Public Sub saveDevice(ByVal oplog As String)
@@ -217,9 +217,9 @@ Public Class C_Devicecmd
 
             Main.WriteError_To_Listbox(SN + "-->Info:Save:" + Format(Now, "dd-MMM-yyy HH:mm ") & ex5.Message & "|" & ex5.StackTrace)
 
-            Dim sDate As String
-            sDate = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorAttLog" & SN & ".txt"
-            System.IO.File.AppendAllText(sDate, (temp + vbCrLf + "---xxxxxxxxxx---:" & iLoop & vbCrLf & Datainfo & vbCrLf & Datainfo.Length), System.Text.Encoding.UTF8)
+            Dim ErrorfilePath As String
+            ErrorfilePath = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorAttLog" & SN & ".txt"
+            System.IO.File.AppendAllText(ErrorfilePath, (temp + vbCrLf + "---xxxxxxxxxx---:" & iLoop & vbCrLf & Datainfo & vbCrLf & Datainfo.Length), System.Text.Encoding.UTF8)
             ' Rethrown so Devprocess's handler also writes its error file.
             Throw New Exception("exit loop")
         End Try

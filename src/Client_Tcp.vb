@@ -226,16 +226,16 @@ Public Class Client_Tcp
             Dim listFiles() As String = sBuffer.Split("/")
             Select Case listFiles(2)
                 Case "clr_Line"
-                    Dim xssL As New C_LineAPINotifyPlus
+                    Dim xLine As New C_LineAPINotifyPlus
                     Select Case listFiles(4)
                         Case "ALL"
-                            xssL.MEM_deleteDatabase(Trim(listFiles(3)))
+                            xLine.MEM_deleteDatabase(Trim(listFiles(3)))
                         Case "USER"
-                            xssL.MEM_deleteUser(Trim(listFiles(3)), Trim(listFiles(5)))
+                            xLine.MEM_deleteUser(Trim(listFiles(3)), Trim(listFiles(5)))
                         Case "DEP"
-                            xssL.MEM_deleteDepartmentName(Trim(listFiles(3)), Trim(listFiles(5)))
+                            xLine.MEM_deleteDepartmentName(Trim(listFiles(3)), Trim(listFiles(5)))
                         Case "MACHINE"
-                            xssL.MEM_deleteMachine(Trim(listFiles(3)), Trim(listFiles(5)))
+                            xLine.MEM_deleteMachine(Trim(listFiles(3)), Trim(listFiles(5)))
                         Case "ConfigDatabase"
                             xDataBase = New C_DataBase(Main)
                             xDataBase.ClearConfigDataBase(Trim(listFiles(3)), "")
@@ -437,9 +437,9 @@ Public Class Client_Tcp
 
                         If sBuffer.IndexOf("OPLOG", 1) < 0 Then
 
-                            Dim PhotoStamp As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
+                            Dim StampText As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
                             Dim Stamp As String = ""
-                            getnumber(PhotoStamp, Stamp)
+                            getnumber(StampText, Stamp)
                             ck_manchine.PHOTOStamp = Stamp
                             Dim ck As New C_Photo(Main, xMemDB)
                             ck.SN = SN
@@ -729,9 +729,9 @@ Public Class Client_Tcp
                     If sBuffer.IndexOf("Stamp", 1) > 0 Then
                         If sBuffer.IndexOf("ATTPHOTO", 1) > 0 Then
                             Main.WriteText_To_Listbox(SN & " Receive cdata|" & sBuffer)
-                            Dim PhotoStamp As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
+                            Dim StampText As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
                             Dim Stamp As String = ""
-                            getnumber(PhotoStamp, Stamp)
+                            getnumber(StampText, Stamp)
                             Dim ck As New C_Photo(Main, xMemDB)
                             ck.SN = SN
                             ck.attpholog(sBuffer, bReceive)
@@ -744,9 +744,9 @@ Public Class Client_Tcp
                             If sBuffer.IndexOf("ATTLOG", 1) > 0 Then
                                 If sBuffer.IndexOf("OPLOG", 1) < 0 Then
                                     Main.WriteText_To_Listbox(SN & " Receive cdata|" & sBuffer)
-                                    Dim PhotoStamp As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
+                                    Dim StampText As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
                                     Dim Stamp As String = ""
-                                    getnumber(PhotoStamp, Stamp)
+                                    getnumber(StampText, Stamp)
                                     Dim ck As New C_attlog(Main, xMemDB)
                                     ck.SN = SN
                                     ck.MachID = ck_manchine.MachID
@@ -786,9 +786,9 @@ Public Class Client_Tcp
 
                             End If
 
-                            Dim PhotoStamp As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
+                            Dim StampText As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
                             Dim Stamp As String = ""
-                            getnumber(PhotoStamp, Stamp)
+                            getnumber(StampText, Stamp)
                             Dim ck As New C_oplog(Main, xMemDB)
                             ck.SN = SN
                             ck.MachID = ck_manchine.MachID
@@ -812,9 +812,9 @@ Public Class Client_Tcp
                     If sBuffer.IndexOf("Stamp", 1) > 0 Then
                         If sBuffer.IndexOf("BIODATA", 1) > 0 Then
                             Main.WriteText_To_Listbox(SN & " Receive cdata|" & sBuffer)
-                            Dim PhotoStamp As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
+                            Dim StampText As String = sBuffer.Substring(sBuffer.IndexOf("Stamp=") + 6)
                             Dim Stamp As String = ""
-                            getnumber(PhotoStamp, Stamp)
+                            getnumber(StampText, Stamp)
 
                             Dim ck As New C_BioData(Main, xMemDB)
                             ck.SN = SN
@@ -884,18 +884,18 @@ Public Class Client_Tcp
                             Dim sWrite = sBuffer.Substring(0, sBuffer.IndexOf("content="))
                             Main.WriteText_To_Listbox(SN & " Receive cdata|" & sWrite)
 
-                            Dim xFunkyPic As New C_UserPicAcc(Main, xMemDB)
-                            xFunkyPic.SN = SN
-                            xFunkyPic.MachID = ck_manchine.MachID
+                            Dim xUserPic As New C_UserPicAcc(Main, xMemDB)
+                            xUserPic.SN = SN
+                            xUserPic.MachID = ck_manchine.MachID
                             If xMemDB.Ck_Case = 9 Then
                                 If ck_manchine.chkNotUploadPhoto <> True Then
-                                    xFunkyPic.Biolog(sBuffer)
+                                    xUserPic.Biolog(sBuffer)
 
                                 End If
 
                             Else
 
-                                xFunkyPic.Biolog(sBuffer)
+                                xUserPic.Biolog(sBuffer)
 
                             End If
                         End If
@@ -908,19 +908,19 @@ Public Class Client_Tcp
                             Dim sWrite = sBuffer.Substring(0, sBuffer.IndexOf("content="))
                             Main.WriteText_To_Listbox(SN & " Receive cdata|" & sWrite)
 
-                            Dim xFunkyPic As New C_BioPhotoAcc(Main, xMemDB)
-                            xFunkyPic.SN = SN
-                            xFunkyPic.MachID = ck_manchine.MachID
+                            Dim xBioPhoto As New C_BioPhotoAcc(Main, xMemDB)
+                            xBioPhoto.SN = SN
+                            xBioPhoto.MachID = ck_manchine.MachID
 
                             If xMemDB.Ck_Case = 9 Then
                                 If ck_manchine.chkNotUploadPhoto <> True Then
-                                    xFunkyPic.Biolog(sBuffer)
+                                    xBioPhoto.Biolog(sBuffer)
 
                                 End If
 
                             Else
 
-                                xFunkyPic.Biolog(sBuffer)
+                                xBioPhoto.Biolog(sBuffer)
 
                             End If
 
@@ -933,11 +933,11 @@ Public Class Client_Tcp
                         If sBuffer.IndexOf("OPLOG", 1) < 0 Then
                             Main.WriteText_To_Listbox(SN & " Receive cdata|" & sBuffer)
 
-                            Dim xFunkyBiodata As New C_BioDataACC(Main, xMemDB)
-                            xFunkyBiodata.SN = SN
-                            xFunkyBiodata.MachID = ck_manchine.MachID
+                            Dim xBioData As New C_BioDataACC(Main, xMemDB)
+                            xBioData.SN = SN
+                            xBioData.MachID = ck_manchine.MachID
 
-                            xFunkyBiodata.Biolog(sBuffer)
+                            xBioData.Biolog(sBuffer)
 
                         End If
                     End If
@@ -959,10 +959,10 @@ Public Class Client_Tcp
                         If sBuffer.IndexOf("OPLOG", 1) < 0 Then
                             Main.WriteText_To_Listbox(SN & " Receive cdata|" & sBuffer)
 
-                            Dim xFunkyBiodata As New C_BioDataACC(Main, xMemDB)
-                            xFunkyBiodata.SN = SN
-                            xFunkyBiodata.MachID = ck_manchine.MachID
-                            xFunkyBiodata.Biolog(sBuffer)
+                            Dim xBioData As New C_BioDataACC(Main, xMemDB)
+                            xBioData.SN = SN
+                            xBioData.MachID = ck_manchine.MachID
+                            xBioData.Biolog(sBuffer)
 
                         End If
                     End If
@@ -1173,11 +1173,11 @@ Public Class Client_Tcp
                         If sBuffer.IndexOf("OPLOG", 1) < 0 Then
                             Main.WriteText_To_Listbox(SN & " Receive querydata|" & sBuffer)
 
-                            Dim xFun = New C_BioDataACC(Main, xMemDB)
-                            xFun.SN = SN
-                            xFun.MachID = ck_manchine.MachID
+                            Dim xBioData = New C_BioDataACC(Main, xMemDB)
+                            xBioData.SN = SN
+                            xBioData.MachID = ck_manchine.MachID
 
-                            xFun.Biolog(sBuffer)
+                            xBioData.Biolog(sBuffer)
                             Dim recount = sBuffer.Substring(sBuffer.IndexOf("count=") + 6)
                             Response = "biodata=" & recount.Split("&")(0)
                         End If
@@ -1195,10 +1195,10 @@ Public Class Client_Tcp
 
                             End Try
 
-                            Dim xFun = New C_UserPicAcc(Main, xMemDB)
-                            xFun.SN = SN
-                            xFun.MachID = ck_manchine.MachID
-                            xFun.Biolog(sBuffer)
+                            Dim xUserPic = New C_UserPicAcc(Main, xMemDB)
+                            xUserPic.SN = SN
+                            xUserPic.MachID = ck_manchine.MachID
+                            xUserPic.Biolog(sBuffer)
                             Dim recount = sBuffer.Substring(sBuffer.IndexOf("count=") + 6)
                             Response = "userpic=" & recount.Split("&")(0)
                         End If
@@ -1216,10 +1216,10 @@ Public Class Client_Tcp
 
                             End Try
 
-                            Dim xFun = New C_BioPhotoAcc(Main, xMemDB)
-                            xFun.SN = SN
-                            xFun.MachID = ck_manchine.MachID
-                            xFun.Biolog(sBuffer)
+                            Dim xBioPhoto = New C_BioPhotoAcc(Main, xMemDB)
+                            xBioPhoto.SN = SN
+                            xBioPhoto.MachID = ck_manchine.MachID
+                            xBioPhoto.Biolog(sBuffer)
                             Dim recount = sBuffer.Substring(sBuffer.IndexOf("count=") + 6)
                             Response = "biophoto=" & recount.Split("&")(0)
                         End If
@@ -1292,10 +1292,10 @@ Public Class Client_Tcp
 
                         Main.WriteText_To_Listbox(SN & " Receive querydata|" & sBuffer)
 
-                        Dim xFun = New C_Count(Main, xMemDB)
-                        xFun.SN = SN
-                        xFun.MachID = ck_manchine.MachID
-                        xFun.CountData(sBuffer)
+                        Dim xCount = New C_Count(Main, xMemDB)
+                        xCount.SN = SN
+                        xCount.MachID = ck_manchine.MachID
+                        xCount.CountData(sBuffer)
 
 
                     End If
@@ -1323,11 +1323,11 @@ Public Class Client_Tcp
             Try
 
 
-                Dim xFun = New C_Devicecmd(Main, xMemDB)
-                xFun.SN = SN
-                xFun.MachID = ck_manchine.MachID
-                xFun.DeviceType = ck_manchine.deviceType
-                xFun.Devicecmd_Process(sBuffer)
+                Dim xDevicecmd = New C_Devicecmd(Main, xMemDB)
+                xDevicecmd.SN = SN
+                xDevicecmd.MachID = ck_manchine.MachID
+                xDevicecmd.DeviceType = ck_manchine.deviceType
+                xDevicecmd.Devicecmd_Process(sBuffer)
             Catch ex As Exception
                 Main.WriteError_To_Listbox(SN & "-->devicecmdProcess:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             End Try
@@ -1344,11 +1344,11 @@ Public Class Client_Tcp
             Try
 
 
-                Dim xFun = New C_Devicecmd(Main, xMemDB)
-                xFun.SN = SN
-                xFun.MachID = ck_manchine.MachID
-                xFun.DeviceType = ck_manchine.deviceType
-                xFun.Devicecmd_Process(sBuffer)
+                Dim xDevicecmd = New C_Devicecmd(Main, xMemDB)
+                xDevicecmd.SN = SN
+                xDevicecmd.MachID = ck_manchine.MachID
+                xDevicecmd.DeviceType = ck_manchine.deviceType
+                xDevicecmd.Devicecmd_Process(sBuffer)
             Catch ex As Exception
                 Main.WriteError_To_Listbox(SN & "-->devicecmdProcess:" & Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             End Try

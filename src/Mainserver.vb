@@ -631,9 +631,9 @@ Public Class Mainserver
     End Function
     Private Async Function Tcp_Socket(ByVal context As System.Net.HttpListenerContext) As Task
         Dim request = context.Request
-        Dim json = request.HttpMethod.ToString()
-        json = json & " " & request.RawUrl & vbCrLf & vbCrLf
-        Dim rawHeaders As Byte() = Encoding.UTF8.GetBytes(json)
+        Dim requestLine = request.HttpMethod.ToString()
+        requestLine = requestLine & " " & request.RawUrl & vbCrLf & vbCrLf
+        Dim rawHeaders As Byte() = Encoding.UTF8.GetBytes(requestLine)
         Dim body As Byte()
         If request.HttpMethod.ToString = "GET" Then
             body = rawHeaders
