@@ -117,7 +117,7 @@ Public Class C_BioData
                         Select Case MemDB.Ck_Case
 
                             ' When Ck_Case is 11, templates are read but not saved.
-                            Case 11
+                            Case Type_Case.Lorlera
 
                             Case Else
                                 saveBioDatalog(line)

@@ -112,7 +112,7 @@ GoOut:
                 If (sPckData.Trim.Length <> 0) Then
                     If InStr(sPckData.ToLower, "biodata pin") > 0 Then
                         ' Ck_Case 11 turns off all template storage from this buffer.
-                        If MemDB.Ck_Case = 11 Then
+                        If MemDB.Ck_Case = Type_Case.Lorlera Then
                         Else
                             saveBioDatalog(sPckData)
                         End If
@@ -122,7 +122,7 @@ GoOut:
                     ' Every non-empty line reaches saveBioDataType1, which filters on "PIN=" by
                     ' itself.
                     If InStr(sPckData, "NO=") >= 0 Then
-                        If MemDB.Ck_Case = 11 Then
+                        If MemDB.Ck_Case = Type_Case.Lorlera Then
                         Else
                             saveBioDataType1(sPckData)
                         End If

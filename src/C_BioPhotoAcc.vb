@@ -107,7 +107,7 @@ GoOut:
                     ' Only lines containing "biophoto pin" (any case) are handled. Ck_Case 11
                     ' skips them all.
                     If InStr(sPckData.ToLower, "biophoto pin") > 0 Then
-                        If MemDB.Ck_Case = 11 Then
+                        If MemDB.Ck_Case = Type_Case.Lorlera Then
                         Else
                             saveBioDatalog(sPckData)
                         End If
@@ -191,7 +191,7 @@ GoOut:
             Main.WriteError_To_Listbox(SN + "-->Photo:Save:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace)
             Return
         End Try
-        If MemDB.Ck_Case = 2 Then
+        If MemDB.Ck_Case = Type_Case.fenratra Then
             SaveLogEnroll(strPIN, "biophoto")
         End If
         ' The stored path is built from the PIN, not from the received file name. The two match

@@ -4,7 +4,7 @@ Imports System.IO
 Public Class C_DataBase
     Public TDBName As String
     Public formatpersonCode As String
-    Public Ck_Case As Integer = 1 
+    Public Ck_Case As Integer = Type_Case.NORMAL 
     Public pathPhoto As String = ""
     Public Ck_TigerDB As Boolean = False
 

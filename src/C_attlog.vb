@@ -242,7 +242,7 @@ Public Class C_attlog
             ' same record at 08:15:00.
             Select Case MemDB.Ck_Case
 
-                Case 4, 5
+                Case Type_Case.HUMAN, Type_Case.Prodigy
                     iCheckCaseLog = EnrollNumber & "-" & c.ToString("yyyy-MM-dd HH:mm:ss", cien)
                     iCheckCaseLogSend = c.ToString("yyyy-MM-dd HH:mm:ss", cien)
 

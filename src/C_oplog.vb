@@ -149,33 +149,33 @@ Public Class C_oplog
                     If InStr(onelog, "USER PIN") > 0 Then
                         saveusinlog(onelog)
                     ElseIf InStr(onelog, "FP PIN") > 0 Then
-                        If MemDB.Ck_Case = 11 Then
+                        If MemDB.Ck_Case = Type_Case.Lorlera Then
 
                         Else
                             saveenfplogNew(onelog)
                         End If
                     ElseIf InStr(onelog, "FACE PIN") > 0 Then
-                        If MemDB.Ck_Case = 11 Then
+                        If MemDB.Ck_Case = Type_Case.Lorlera Then
 
                         Else
                             saveFacelog(onelog)
                         End If
                     ElseIf InStr(onelog, "BIOPHOTO PIN") > 0 Then
-                        If MemDB.Ck_Case = 9 Then
+                        If MemDB.Ck_Case = Type_Case.mimevo Then
                             If chkNotUploadPhoto = False Then
                                 saveBioPhotolog(onelog)
                             End If
-                        ElseIf MemDB.Ck_Case = 11 Then
+                        ElseIf MemDB.Ck_Case = Type_Case.Lorlera Then
 
                         Else
                             saveBioPhotolog(onelog)
                         End If
                     ElseIf InStr(onelog, "USERPIC PIN") > 0 Then
-                        If MemDB.Ck_Case = 9 Then
+                        If MemDB.Ck_Case = Type_Case.mimevo Then
                             If chkNotUploadPhoto = False Then
                                 saveUserpiclog(onelog)
                             End If
-                        ElseIf MemDB.Ck_Case = 11 Then
+                        ElseIf MemDB.Ck_Case = Type_Case.Lorlera Then
 
                         Else
                             saveUserpiclog(onelog)
@@ -501,7 +501,7 @@ Public Class C_oplog
             Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             Exit Sub
         End Try
-        If MemDB.Ck_Case = 2 Then
+        If MemDB.Ck_Case = Type_Case.fenratra Then
             SaveLogEnroll(PIN_p, "biophoto")
         End If
         UpdateBioPhotoPath(PIN_p)
@@ -571,7 +571,7 @@ Public Class C_oplog
             Main.WriteError_To_Listbox(SN & "-->Photo:Save:" & Format(Now(), "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
             Exit Sub
         End Try
-        If MemDB.Ck_Case = 2 Then
+        If MemDB.Ck_Case = Type_Case.fenratra Then
             SaveLogEnroll(PIN_p, "userpic")
         End If
         UpdateUserPicPath(PIN_p)

@@ -260,7 +260,7 @@ Public Class C_rtlog
                 Dim strdtIn As String
                 Dim strdtTemp As String
                 Select Case MemDB.Ck_Case
-                    Case 4, 5
+                    Case Type_Case.HUMAN, Type_Case.Prodigy
                         strdtIn = usinnum1 & "-" & TimeIns.ToString("yyyy-MM-dd HH:mm:ss", cien)
                         strdtTemp = TimeIns.ToString("yyyy-MM-dd HH:mm:ss", cien)
                     Case Else

@@ -169,9 +169,9 @@ Public Class C_rtstate
             Dim CkDate As String
 
             ' Case 4 stores the device status unchanged.
-            If MemDB.Ck_Case = 4 Then
+            If MemDB.Ck_Case = Type_Case.HUMAN Then
 
-            ElseIf MemDB.Ck_Case = 9 Then
+            ElseIf MemDB.Ck_Case = Type_Case.mimevo Then
                 Select Case status
                     Case "0"
                         status = "01"

@@ -78,7 +78,7 @@ Public Class C_templatev10
 
                 If InStr(txt, "templatev10") > 0 Then
                     ' When Ck_Case is 11, template lines are read but never saved.
-                    If MemDB.Ck_Case = 11 Then
+                    If MemDB.Ck_Case = Type_Case.Lorlera Then
 
                     Else
                         saveenfplogNew(txt)

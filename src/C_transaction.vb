@@ -405,7 +405,7 @@ label1:
                 Dim checkstr As String
                 Dim TimeinTemper As String = ""
                 Select Case MemDB.Ck_Case
-                    Case 4, 5
+                    Case Type_Case.HUMAN, Type_Case.Prodigy
                         checkstr = pin & "-" & dtTemp.ToString("yyyy-MM-dd HH:mm:ss", cien)
                         TimeinTemper = dtTemp.ToString("yyyy-MM-dd HH:mm:ss", cien)
                         GoTo SkipChkSec

@@ -332,7 +332,7 @@ Public Class Client_Tcp
                                         Case Else
 
 
-                                            If xMemDB.Ck_Case = 8 Then
+                                            If xMemDB.Ck_Case = Type_Case.Jalratro Then
 
                                             Else
                                                 Response += "C:1:INFO" & vbLf
@@ -887,7 +887,7 @@ Public Class Client_Tcp
                             Dim xUserPic As New C_UserPicAcc(Main, xMemDB)
                             xUserPic.SN = SN
                             xUserPic.MachID = ck_manchine.MachID
-                            If xMemDB.Ck_Case = 9 Then
+                            If xMemDB.Ck_Case = Type_Case.mimevo Then
                                 If ck_manchine.chkNotUploadPhoto <> True Then
                                     xUserPic.Biolog(sBuffer)
 
@@ -912,7 +912,7 @@ Public Class Client_Tcp
                             xBioPhoto.SN = SN
                             xBioPhoto.MachID = ck_manchine.MachID
 
-                            If xMemDB.Ck_Case = 9 Then
+                            If xMemDB.Ck_Case = Type_Case.mimevo Then
                                 If ck_manchine.chkNotUploadPhoto <> True Then
                                     xBioPhoto.Biolog(sBuffer)
 

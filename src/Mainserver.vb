@@ -386,7 +386,7 @@ Public Class Mainserver
         Try
             chkDeleteCommand()
             Select Case ck_DatabaseRegister.Ck_Case
-                Case 4
+                Case Type_Case.HUMAN
                     BackupDatabase()
             End Select
         Catch ex As Exception

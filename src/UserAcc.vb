@@ -405,7 +405,7 @@ Public Class C_UserPicAcc
                 ' Only userpic pin lines are handled, matched case-insensitively, and none are
                 ' saved when Ck_Case is 11.
                 If InStr(line.ToLower, "userpic pin") > 0 Then
-                    If MemDB.Ck_Case = 11 Then
+                    If MemDB.Ck_Case = Type_Case.Lorlera Then
                     Else
                         saveBioDatalog(line)
 
@@ -475,7 +475,7 @@ Public Class C_UserPicAcc
             Exit Sub
         End Try
         ' Enrollment is logged only when Ck_Case is 2.
-        If MemDB.Ck_Case = 2 Then
+        If MemDB.Ck_Case = Type_Case.fenratra Then
             SaveLogEnroll(EnBioid2, "userpic")
         End If
         UpdateUserPicPath(EnBioid2)
