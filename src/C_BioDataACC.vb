@@ -90,7 +90,7 @@ GoOut:
 
         Try
             ' CRs are dropped before splitting on LF, so the last field of a record keeps no CR.
-            Dim tSpl() As String = CType(sBuffer, String).Replace(vbCr, "").Split(CType(vbLf, Char))
+            Dim tSpl() As String = sBuffer.Replace(vbCr, "").Split(vbLf)
             Dim sPckData As String
 
             For Each sPckData In tSpl

@@ -87,7 +87,7 @@ GoOut:
 
 
         Try
-            Dim tSpl() As String = CType(sBuffer, String).Split(CType(vbLf, Char))
+            Dim tSpl() As String = sBuffer.Split(vbLf)
             Dim sPckData As String
 
             For Each sPckData In tSpl

@@ -61,7 +61,7 @@ Public Class C_Count
     Public Sub Countprocess(sBuffer As String)
         iLoop = 0
         Try
-            Dim strArr() As String = sBuffer.Split(Chr(10))
+            Dim strArr() As String = sBuffer.Split(vbLf)
             For Each line As String In strArr
 
                 iLoop += 1

@@ -38,7 +38,7 @@ Public Class C_Devicecmd
         Try
             ' The body starts 4 characters after the first blank line (CRLF CRLF) that ends the
             ' headers.
-            l = sBuffer.IndexOf(Chr(13) + Chr(10) + Chr(13) + Chr(10), 1)
+            l = sBuffer.IndexOf(vbCrLf & vbCrLf, 1)
             Str = sBuffer.Substring(l + 4)
         Catch ex As Exception
             Main.WriteError_To_Listbox(SN + "-->Device:IN:" + Format(Now, "dd-MMM-yyy HH:mm ") & ex.Message & "|" & ex.StackTrace)
@@ -94,7 +94,7 @@ Public Class C_Devicecmd
         iLoop = 0
 
         Try
-            Dim str() As String = sBuffer.Split(CType(vbLf, String))
+            Dim str() As String = sBuffer.Split(vbLf)
             For Each line As String In str
                 iLoop += 1
                 ' Beyond 500 lines the rest is dropped, but rows already parsed are still written
@@ -131,14 +131,14 @@ Public Class C_Devicecmd
         Catch ex3 As Exception
             Dim ErrorfilePath As String
             ErrorfilePath = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") & "ErrorDevprocess" & SN & ".txt"
-            temp = ex3.Message & Chr(13) & Chr(10) & ex3.StackTrace & Chr(13) & Chr(10) & temp
+            temp = ex3.Message & vbCrLf & ex3.StackTrace & vbCrLf & temp
             System.IO.File.AppendAllText(ErrorfilePath, (temp + vbCrLf), System.Text.Encoding.UTF8)
         End Try
     End Sub
     Public Sub saveDevice(ByVal oplog As String)
 
         Try
-            tmp = oplog.Split(CType("&", String))
+            tmp = oplog.Split("&")
             ' The row is built fully before AppendLine, so a short line raises before anything is
             ' appended and the counter does not move.
             If CountAtLog = 1 Then
@@ -167,7 +167,7 @@ Public Class C_Devicecmd
         Try
 
 
-            tmp = Datainfo.Split(CType(vbLf, String))
+            tmp = Datainfo.Split(vbLf)
             Dim cn As SqlConnection
             cn = New SqlConnection(MemDB.C_ConStr)
             Dim dt As New DataTable
@@ -187,7 +187,7 @@ Public Class C_Devicecmd
 
                 End Try
                 ' A value containing '=' keeps only the text before its second '='.
-                Dim infoUnit As String() = info.Split(CType("=", String))
+                Dim infoUnit As String() = info.Split("=")
                 Try
                     ' ZKFPVersion maps to FPVersion; an empty value is stored as "10".
                     If infoUnit(0) & "" = "ZKFPVersion" Then

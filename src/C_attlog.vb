@@ -270,9 +270,9 @@ Public Class C_attlog
                     Dim pWork As String = "@w" & CountAtLog
                     Dim pTemp As String = "@t" & CountAtLog
                     sbParams.Add(New SqlParameter(pEnroll, CDec(EnrollNumber)))
-                    sbParams.Add(New SqlParameter(pStatus, CStr(status)))
-                    sbParams.Add(New SqlParameter(pWork, CStr(workcode.Trim)))
-                    sbParams.Add(New SqlParameter(pTemp, CStr(Temperature)))
+                    sbParams.Add(New SqlParameter(pStatus, status))
+                    sbParams.Add(New SqlParameter(pWork, workcode.Trim))
+                    sbParams.Add(New SqlParameter(pTemp, Temperature))
                     ' The first row has no leading comma, so the VALUES list stays valid.
                     If sb.Length = 0 Then
                         sb.AppendLine("(" & pEnroll & "," & MachID & ",'" & iCheckCaseLogSend & "'," & CountAtLog & "," & pStatus & "," & Val(verifymode & "") & "," & pWork & "," & pTemp & ")")

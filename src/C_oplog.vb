@@ -55,7 +55,7 @@ Public Class C_oplog
                                  & " and  ZFP_OpLogManchine.OPTime=b.OPTime  and  ZFP_OpLogManchine.OptypeID=b.OptypeID  ) " _
                                  & " order by  b.Opt_ID "
                 'insert DB Attlog
-                Dim conInsertAtt As New SqlConnection((MemDB.C_ConStr))
+                Dim conInsertAtt As New SqlConnection(MemDB.C_ConStr)
                 conInsertAtt.Open()
                 Dim cmdInsertAtt As New SqlCommand(TmpSQLAt, conInsertAtt)
                 Try
@@ -72,7 +72,7 @@ Public Class C_oplog
         'Save New User
         Try
             If sb_UserInfo.ToString.Length <> 0 Then
-                Dim con As New SqlConnection((MemDB.C_ConStr))
+                Dim con As New SqlConnection(MemDB.C_ConStr)
                 con.Open()
 
 
@@ -379,7 +379,7 @@ Public Class C_oplog
                                           vbCrLf & " update ZFP_BioTemplate set Template=@p2 where PersonCardID=@p0 and TemplateNo=@p1 and MajorVer=@p7 " &
                                           vbCrLf & " else " &
                                           vbCrLf & " INSERT INTO ZFP_BioTemplate(PersonCardID,TemplateNo,Template,TemplateIndex,ValidFlag,IsDuress,BioType,MajorVer,MinorVer,DataFormat) values(@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9)"
-                Dim conInsertBio As New SqlConnection((MemDB.C_ConStr))
+                Dim conInsertBio As New SqlConnection(MemDB.C_ConStr)
                 conInsertBio.Open()
                 Dim cmdInsertBio As New SqlCommand(TmpsqlFin, conInsertBio)
                 Dim Values_p() As String = {PIN_p, FID_p, TMP_p, ValidFlag_p, IsDuress_p, BioType_p, MajorVer_p, MinorVer_p, Major1_p, Major2_p}
@@ -433,7 +433,7 @@ Public Class C_oplog
                                            & vbCrLf & " update ZFP_PersonFace set Template=@p2,Size_=@p3,Valid_=@p4 where PersonCardID=@p0 AND FID=@p1 " _
                                            & vbCrLf & "else  " _
                                            & vbCrLf & "  INSERT INTO ZFP_PersonFace(PersonCardID,FID,Template,Size_,Valid_) values(@p0,@p1,@p2,@p3,@p4)"
-                Dim conInsertFace As New SqlConnection((MemDB.C_ConStr))
+                Dim conInsertFace As New SqlConnection(MemDB.C_ConStr)
                 conInsertFace.Open()
                 Dim cmdInsertFace As New SqlCommand(TmpsqlFace, conInsertFace)
                 Dim Values_p() As Object = {PIN_p, FID_p, TMP_p, Val(SIZE_p), VALID_p}

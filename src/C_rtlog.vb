@@ -50,7 +50,7 @@ Public Class C_rtlog
 
         Catch ex As Exception
             ret = False
-            Main.WriteError_To_Listbox("attlog:IN:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + Chr(124) + ex.StackTrace)
+            Main.WriteError_To_Listbox("attlog:IN:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace)
             Return ret
         End Try
 
@@ -80,7 +80,7 @@ Public Class C_rtlog
                 End Using
             Catch ex As Exception
                 ret = False
-                Main.WriteError_To_Listbox("rtlog:SQL:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + Chr(124) + ex.StackTrace + vbCrLf + SN + "-->" + inst)
+                Main.WriteError_To_Listbox("rtlog:SQL:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace + vbCrLf + SN + "-->" + inst)
                 Exit Try
             End Try
         End If
@@ -104,7 +104,7 @@ Public Class C_rtlog
                 End Using
             Catch ex As Exception
                 ret = False
-                Main.WriteError_To_Listbox("rtlog:SQL:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + Chr(124) + ex.StackTrace + vbCrLf + SN + "-->" + inst)
+                Main.WriteError_To_Listbox("rtlog:SQL:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace + vbCrLf + SN + "-->" + inst)
                 Exit Try
             End Try
         End If
@@ -278,7 +278,7 @@ Public Class C_rtlog
                     If sb.Length = 0 Then
                         sb.AppendLine(
                          "(" & SqlInteger(usinnum1) & "," & MachID &
-                         ",'" & strdtTemp & "'," & CStr(CountAtLog) &
+                         ",'" & strdtTemp & "'," & CountAtLog &
                          ",'" & usinnum5 & "'," & SqlInteger(usinnum6) & "," & "'" & usinnum8.Trim & "'" &
                          ",'" & usinnum11.Trim & "'" &
                          ",'" & usinnum10 & "'" &
@@ -286,7 +286,7 @@ Public Class C_rtlog
                     Else
                         sb.AppendLine(
                          "," & "(" & SqlInteger(usinnum1) & "," & MachID &
-                         ",'" & strdtTemp & "'," & CStr(CountAtLog) &
+                         ",'" & strdtTemp & "'," & CountAtLog &
                          ",'" & usinnum5 & "'," & SqlInteger(usinnum6) & "," & "'" & usinnum8.Trim & "'" &
                          ",'" & usinnum11.Trim & "'" &
                          ",'" & usinnum10 & "'" &
@@ -313,14 +313,14 @@ Public Class C_rtlog
                         If sbTemp.Length = 0 Then
                             sbTemp.AppendLine(
                          "(" & SqlInteger(usinnum1) & "," & MachID &
-                         ",'" & strdtTemp & "'," & CStr(CountAtLogTeamp) &
+                         ",'" & strdtTemp & "'," & CountAtLogTeamp &
                          ",'" & usinnum5 & "'," & SqlInteger(usinnum6) & "," & "'" & usinnum8.Trim & "'" &
                          ",'" & usinnum11.Trim & "'" &
                          ",'" & usinnum10 & "'" & ")")
                         Else
                             sbTemp.AppendLine(
                          "," & "(" & SqlInteger(usinnum1) & "," & MachID &
-                         ",'" & strdtTemp & "'," & CStr(CountAtLogTeamp) &
+                         ",'" & strdtTemp & "'," & CountAtLogTeamp &
                          ",'" & usinnum5 & "'," & SqlInteger(usinnum6) & "," & "'" & usinnum8.Trim & "'" &
                          ",'" & usinnum11.Trim & "'" &
                          ",'" & usinnum10 & "'" & ")")
@@ -338,7 +338,7 @@ Public Class C_rtlog
 
         Catch ex As Exception
 
-            Main.WriteError_To_Listbox(SN + "-->rtlog:Savelog:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + Chr(124) + ex.StackTrace)
+            Main.WriteError_To_Listbox(SN + "-->rtlog:Savelog:" + Format(Now, "dd-MMM-yyy HH:mm ") + ex.Message + "|" + ex.StackTrace)
             Dim ErrorfilePath As String = Application.StartupPath + "\ErrorFile\" + Format(Now, "dd-MMM-yyyy HH-mm-ss") + "ErrorAttLog" + SN + ".txt"
             System.IO.File.AppendAllText(ErrorfilePath, (temp + vbCrLf + "---xxxxxxxxxx---:" + CStr(iLoop) + vbCrLf + attlog + vbCrLf + CStr(attlog.Length)), System.Text.Encoding.UTF8)
             Throw New Exception("exit loop")

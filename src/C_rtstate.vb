@@ -99,7 +99,7 @@ Public Class C_rtstate
             ' Splitting on CR and LF separately leaves an empty entry between each pair, so n CRLF
             ' lines give 2n-1 entries. The 500 limit below is therefore reached at about 251
             ' lines.
-            Dim rowss As String() = sBuffer.Split(New Char() {Chr(13), Chr(10)})
+            Dim rowss As String() = sBuffer.Split(New Char() {vbCr, vbLf})
 
             For Each sItem As String In rowss
                 iLoop += 1
@@ -144,7 +144,7 @@ Public Class C_rtstate
             still1 = attlog.Substring(attlog.IndexOf(vbTab, 1) + 1)
             atttime = still1.Substring(0, still1.IndexOf(vbTab, 1))
             still2 = still1.Substring(still1.IndexOf(vbTab, 1) + 1)
-            status = CStr(still2.Substring(0, still2.IndexOf(vbTab, 1)))
+            status = still2.Substring(0, still2.IndexOf(vbTab, 1))
             still3 = still2.Substring(still2.IndexOf(vbTab, 1) + 1)
             verifymode = ""
             workcode = ""

@@ -75,7 +75,7 @@ label1:
     Public Sub attlogprocess(ByVal sBuffer As String)
         iLoop = 0
         Try
-            Dim arr As String() = sBuffer.Split(Chr(10))
+            Dim arr As String() = sBuffer.Split(vbLf)
             For Each line As String In arr
                 iLoop += 1
 
@@ -496,7 +496,7 @@ label1:
     Public Sub Countprocess(ByVal sBuffer As String)
         iLoop = 0
         Try
-            Dim arr As String() = sBuffer.Split(Chr(10))
+            Dim arr As String() = sBuffer.Split(vbLf)
             For Each line As String In arr
                 iLoop += 1
 

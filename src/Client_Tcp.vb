@@ -495,32 +495,32 @@ Public Class Client_Tcp
     End Sub
 
     Public Function SetDateTimeACC() As Integer
-        Return (((Convert.ToInt32(Now.Year) - 2000) * 12 * 31 + (Convert.ToInt32(Now.Month) - 1) * 31 + (Convert.ToInt32(Now.Day) - 1)) * 86400 + (((Convert.ToInt32(Now.Hour) * 60 * 60) + (Convert.ToInt32(Now.Minute) * 60) + (Convert.ToInt32(Now.Second)))))
+        Return (((Now.Year - 2000) * 12 * 31 + (Now.Month - 1) * 31 + (Now.Day - 1)) * 86400 + (((Now.Hour * 60 * 60) + (Now.Minute * 60) + (Now.Second))))
 
 
     End Function
 
 
     Public Function ReTime() As Integer
-        Return (((Convert.ToInt32(Now.Year) - 2000) * 12 * 31 + (Convert.ToInt32(Now.Month) - 1) * 31 + (Convert.ToInt32(Now.Day) - 1)) * 86400 + (((Convert.ToInt32(Now.Hour - 6) * 60 * 60) + (Convert.ToInt32(Now.Minute) * 60) + (Convert.ToInt32(Now.Second)))))
+        Return (((Now.Year - 2000) * 12 * 31 + (Now.Month - 1) * 31 + (Now.Day - 1)) * 86400 + ((((Now.Hour - 6) * 60 * 60) + (Now.Minute * 60) + (Now.Second))))
 
 
     End Function
 
     Public Function ReTime2() As Integer
-        Return (((Convert.ToInt32(Now.Year) - 2000) * 12 * 31 + (Convert.ToInt32(Now.Month) - 1) * 31 + (Convert.ToInt32(Now.AddDays(+1).Day) - 1)) * 86400 + (((Convert.ToInt32(Now.Hour) * 60 * 60) + (Convert.ToInt32(Now.Minute) * 60) + (Convert.ToInt32(Now.Second)))))
+        Return (((Now.Year - 2000) * 12 * 31 + (Now.Month - 1) * 31 + (Now.AddDays(+1).Day - 1)) * 86400 + (((Now.Hour * 60 * 60) + (Now.Minute * 60) + (Now.Second))))
 
 
     End Function
     Public Function ReTimePeriadDay() As Integer
-        Return (((Convert.ToInt32(Now.Year) - 2000) * 12 * 31 + (Convert.ToInt32(Now.Month) - 1) * 31 + (Convert.ToInt32(Now.AddDays(-1).Day) - 1)) * 86400 + (((Convert.ToInt32(Now.Hour) * 60 * 60) + (Convert.ToInt32(Now.Minute) * 60) + (Convert.ToInt32(Now.Second)))))
+        Return (((Now.Year - 2000) * 12 * 31 + (Now.Month - 1) * 31 + (Now.AddDays(-1).Day - 1)) * 86400 + (((Now.Hour * 60 * 60) + (Now.Minute * 60) + (Now.Second))))
 
 
     End Function
 
 
     Public Function ReTimePeriadHour() As Integer
-        Return (((Convert.ToInt32(Now.Year) - 2000) * 12 * 31 + (Convert.ToInt32(Now.Month) - 1) * 31 + (Convert.ToInt32(Now.Day) - 1)) * 86400 + (((Convert.ToInt32(Now.AddHours(-6).Hour) * 60 * 60) + (Convert.ToInt32(Now.Minute) * 60) + (Convert.ToInt32(Now.Second)))))
+        Return (((Now.Year - 2000) * 12 * 31 + (Now.Month - 1) * 31 + (Now.Day - 1)) * 86400 + (((Now.AddHours(-6).Hour * 60 * 60) + (Now.Minute * 60) + (Now.Second))))
 
 
     End Function
@@ -1456,7 +1456,7 @@ Public Class Client_Tcp
         Dim strMinute As String = System.DateTime.UtcNow.Minute.ToString("00")
         Dim strSecond As String = System.DateTime.UtcNow.Second.ToString("00")
 
-        response.AddHeader("Date", strday & ", " & CStr(System.DateTime.UtcNow.Day) & " " & strmonth & " " & CStr(System.DateTime.UtcNow.Year) & _
+        response.AddHeader("Date", strday & ", " & System.DateTime.UtcNow.Day & " " & strmonth & " " & System.DateTime.UtcNow.Year & _
                            " " & strHours & ":" & strMinute & ":" & strSecond & " GMT")
 
         output.Write(buffer, 0, buffer.Length)

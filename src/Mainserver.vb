@@ -379,7 +379,7 @@ Public Class Mainserver
     End Sub
 
     Public Function SetDateTimeACC() As Integer
-        Return ((Convert.ToInt32(Now.Year) - 2000) * 12 * 31 + (Convert.ToInt32(Now.Month) - 1) * 31 + (Convert.ToInt32(Now.Day) - 1)) * 86400 + (Convert.ToInt32(Now.Hour) * 60 * 60 + Convert.ToInt32(Now.Minute) * 60 + Convert.ToInt32(Now.Second))
+        Return ((Now.Year - 2000) * 12 * 31 + (Now.Month - 1) * 31 + (Now.Day - 1)) * 86400 + (Now.Hour * 60 * 60 + Now.Minute * 60 + Now.Second)
     End Function
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
