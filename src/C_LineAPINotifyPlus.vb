@@ -149,8 +149,6 @@ Public Class C_LineAPINotifyPlus
                     Mem_Person.Add(xDBName.TDBName & "_" & xdr("PersonCardID") & "", New Line_Person With {.Name_Surname = Trim(xdr("FnameT") & "") & " " & Trim(xdr("LnameT") & ""),
                                                      .Cm1Name = xdr("Cmb1NameT") & "", .Cm2Name = xdr("Cmb2NameT") & "", .PositionName = xdr("PositionNameT") & ""})
                 Catch ex As Exception
-                    Dim aa As String = ""
-                    aa = xdr("PersonCardID") & ""
                 End Try
             Next
         End If
@@ -193,15 +191,9 @@ Public Class C_LineAPINotifyPlus
                 If da.Tables("UID").Rows.Count > 0 Then
                     Dim dr As DataRow = da.Tables("UID").Rows(0)
                     Dim Keyname = xDBName.TDBName & "_" & personCode
-                    If Keyname Is Nothing Then
-                        Keyname = ""
-                    End If
                     Mem_LineUID.Add(Keyname, New Line_PersonPlus With {.UID = dr("UID") & "",
                                     .LastTime = Date.Now.AddMinutes(-1), .Name_Surname = dr("FnameT") & "" & " " & dr("LnameT") & "",
                                     .UIDGroup = dr("UIDGroup") & "", .DatabaseName = xDBName.TDBName, .DepartmentName = dr("Cmb1ID") & ""})
-                    With Mem_LineUID(xDBName.TDBName & "_" & personCode)
-
-                    End With
                 Else
                     ' Unknown cards are not cached, so every scan of one queries the database
                     ' again.
@@ -378,8 +370,7 @@ Public Class C_LineAPINotifyPlus
                             End If
                         End If
                         xMain.WriteError_To_Listbox("เริ่มส่งแบบรายเครื่อง รหัสบัตรรูด : " & personcode)
-                        Dim Result = ""
-                        Result = SendMessages(.UID, datetemp)
+                        Dim Result = SendMessages(.UID, datetemp)
                         xMain.WriteError_To_Listbox("ผลการส่งแบบรายเครื่อง : " & Result)
                     Else
                         ' The key is SN, "-", then 14 digits. A scan at 08:15:20 ends in
@@ -618,7 +609,6 @@ Public Class C_LineAPINotifyPlus
 
                     Dim httpClient As HttpClient = New HttpClient
 
-                    Dim strMessage As String = ""
                     Dim PostURL As String = NotifyURL
 
                     httpClient.Timeout = New TimeSpan(0, 0, 60)
@@ -676,7 +666,6 @@ Public Class C_LineAPINotifyPlus
 
                             Dim httpClient As HttpClient = New HttpClient
 
-                            Dim strMessage As String = ""
                             Dim PostURL As String = NotifyURL
 
                             httpClient.Timeout = New TimeSpan(0, 0, 60)
@@ -702,7 +691,6 @@ Public Class C_LineAPINotifyPlus
 
                             Dim httpClient As HttpClient = New HttpClient
 
-                            Dim strMessage As String = ""
                             Dim PostURL As String = NotifyURL
 
                             httpClient.Timeout = New TimeSpan(0, 0, 60)

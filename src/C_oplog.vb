@@ -513,7 +513,6 @@ Public Class C_oplog
         Dim ms As System.IO.MemoryStream = New IO.MemoryStream()
 
         Dim newsize2 = New Bitmap(imageBioPhoto, 720, 1080)
-        Dim graphic2 As Graphics
 
 
         newsize2.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
@@ -590,7 +589,6 @@ Public Class C_oplog
         Dim imageBioPhoto As New System.Drawing.Bitmap(msPhoto)
         Dim ms As System.IO.MemoryStream = New IO.MemoryStream()
         Dim newsize2 = New Bitmap(imageBioPhoto, 320, 420)
-        Dim graphic2 As Graphics
 
 
         newsize2.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)

@@ -92,7 +92,6 @@ Public Class C_rtstate
 
 
     Public Sub attlogprocess(ByVal sBuffer As String)
-        Dim Ckname As String
 
         iLoop = 0
         Try

@@ -193,7 +193,6 @@ Public Class Client_Tcp
         If sBuffer.IndexOf("rtdata?") > 0 Then
             Main.WriteText_To_Listbox(MachSN & " Receive rtdata|" & sBuffer)
 
-            Dim ck_Count As Integer = 0
             ck_manchine = ck_manchine.ProcessCheckMachine(MachSN, xMemDB)
 
             Dim datenow As New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second)
@@ -256,7 +255,6 @@ Public Class Client_Tcp
         Dim sBuffer As String = System.Text.Encoding.UTF8.GetString(bReceive)
 
         Dim Response As String = ""
-        Dim machID As Integer = 0
         sHttpVersion = ""
 
         Try
@@ -307,12 +305,9 @@ Public Class Client_Tcp
                                     Select Case ck_manchine.deviceType
                                         Case "acc"
 
-                                            Dim ck_Time As Integer = 0
-
-                                            ck_Time = SetDateTimeACC()
 
                                             Response += String.Format("C:1:SET OPTIONS MachineTZ=+0{0}00", ck_manchine.Timezone) & vbCrLf & vbCrLf & vbCrLf
-                                            Response += "C:2:SET OPTIONS DateTime=" & ck_Time & vbCrLf & vbCrLf & vbCrLf
+                                            Response += "C:2:SET OPTIONS DateTime=" & SetDateTimeACC() & vbCrLf & vbCrLf & vbCrLf
                                             Response += "C:3:SET OPTIONS WGFmtWithSitecodeOn=1" & vbCrLf & vbCrLf & vbCrLf
                                             Response += "C:4:DATA QUERY tablename=transaction,fielddesc=*,filter=NewRecord" & vbCrLf & vbCrLf & vbCrLf
                                             Response += "C:5:DATA COUNT user" & vbCrLf & vbCrLf & vbCrLf
@@ -382,17 +377,13 @@ Public Class Client_Tcp
                                             Select Case ck_manchine.deviceType
                                                 Case "acc"
                                                     If DateDiff(DateInterval.Minute, ck_manchine.SetTimeACC, Now) >= 2 Then
-                                                        Dim ck_Time As Integer = 0
-                                                        ck_Time = SetDateTimeACC()
 
-                                                        Response += "C:1:SET OPTIONS DateTime=" & ck_Time
+                                                        Response += "C:1:SET OPTIONS DateTime=" & SetDateTimeACC()
                                                         ck_manchine.SetTimeACC = Now
                                                     Else
 
                                                         If Now < ck_manchine.SetTimeACC Then
-                                                            Dim ck_Time As Integer = 0
-                                                            ck_Time = SetDateTimeACC()
-                                                            Response += "C:1:SET OPTIONS DateTime=" & ck_Time
+                                                            Response += "C:1:SET OPTIONS DateTime=" & SetDateTimeACC()
                                                             ck_manchine.SetTimeACC = Now
                                                         Else
                                                             Response = "OK"
@@ -529,7 +520,6 @@ Public Class Client_Tcp
     Public Sub cdataProcess(ByVal bReceive As Byte(), ByVal SN As String, ByVal xDB_Name As String, ByVal xMemDB As C_DataBase)
         Dim sBuffer As String = System.Text.Encoding.UTF8.GetString(bReceive)
 
-        Dim machID As Integer = 0
 
         Try
 
@@ -981,7 +971,6 @@ Public Class Client_Tcp
         Dim sBuffer As String = System.Text.Encoding.UTF8.GetString(bReceive)
         'GET  /iclock/registry?SN=6539163D3863A7C3&=0.35530001 HTTP/1.1
 
-        Dim machID As Integer = 0
         Try
 
             If SN = "" Then
@@ -1043,7 +1032,6 @@ Public Class Client_Tcp
     Public Sub push(ByVal bReceive As Byte(), ByVal SN As String, ByVal xMemDB As C_DataBase)
         Dim sBuffer As String = System.Text.Encoding.UTF8.GetString(bReceive)
 
-        Dim machID As Integer = 0
         Try
 
             If SN = "" Then
@@ -1064,7 +1052,6 @@ Public Class Client_Tcp
                     Dim Delay = "30"
                     Dim Realtime = "1"
                     Dim TransTimes = "00:00;14:05"
-                    Dim TimezoneClock = "0"
                     Dim TransInterval = "1"
 
                     Dim ResponseAnswer As String = ""
@@ -1086,7 +1073,6 @@ Public Class Client_Tcp
                     Dim Delay = "30"
                     Dim Realtime = "1"
                     Dim TransTimes = "00:00;14:05"
-                    Dim TimezoneClock = "0"
                     Dim TransInterval = "1"
 
                     Dim ResponseAnswer As String = ""
@@ -1123,7 +1109,6 @@ Public Class Client_Tcp
 
         Dim sBuffer As String = System.Text.Encoding.UTF8.GetString(bReceive)
 
-        Dim machID As Integer = 0
         Try
 
             If SN = "" Then

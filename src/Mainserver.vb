@@ -582,10 +582,8 @@ Public Class Mainserver
     End Sub
 
     Private Sub Button2_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        Dim ckDate As Integer = 0
-        ckDate = SetDateTimeACC()
         TextBox2.Text = "C:CM_ID1:SET OPTIONS MachineTZ=+0700" & vbLf
-        TextBox2.Text &= "C:CM_ID2:SET OPTIONS DateTime=" & ckDate & vbLf
+        TextBox2.Text &= "C:CM_ID2:SET OPTIONS DateTime=" & SetDateTimeACC() & vbLf
 
     End Sub
 
