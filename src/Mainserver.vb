@@ -228,7 +228,7 @@ Public Class Mainserver
         con.Close()
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub Mainserver_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim CIEn As New CultureInfo("en-US")
         Threading.Thread.CurrentThread.CurrentCulture = CIEn
         Application.EnableVisualStyles()
